@@ -6,7 +6,7 @@ Imports System.Text
 ''' random IV followed by the encrypted blocks. The matching decrypt overload must use the same
 ''' password encoding and text encoding.
 ''' </summary>
-Module AESModule
+Public Module AESModule
 
     '=====================================================
     ' Intern
