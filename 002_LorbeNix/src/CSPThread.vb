@@ -21,6 +21,10 @@ Public Class CSPThread
     Private DoActionConsoleLock As Boolean = False
     Private RunLock As String = ""
 
+    Private Shared Sub logge(ByVal Text As String)
+        Global.LorbeNix.Logge.logge(Text)
+    End Sub
+
     ''' <summary>
     ''' The values match the numbers in Remove_Action and the raw Case 1 to 5 in ActionSub.
     ''' </summary>

@@ -9,6 +9,10 @@ Public Class MiniCSP
     ''' </summary>
     Public Shared LastRdrState() As SCARD_READERSTATE
 
+    Private Shared Sub logge(ByVal Text As String)
+        Global.LorbeNix.Logge.logge(Text)
+    End Sub
+
 
     Public Shared ReadOnly Property ReaderList() As String()
         Get
