@@ -46,7 +46,7 @@ Class PipeClient
 
 		If Trim(SendString) <> "" Then
 			Logge.logge("PipeClient SendString: " & SendString)
-			Dim pipeStream = New NamedPipeClientStream("localhost", PipeName, PipeDirection.InOut, PipeOptions.None)
+			Dim pipeStream = New NamedPipeClientStream(".", PipeName, PipeDirection.InOut, PipeOptions.None)
 			SendString = "encrypted:" & servicehelper.encrypt(SendString, "ENCRYPTION_KEY_PLACEHOLDER")
 			' Waits up to 999 ms. Under On Error Resume Next, a timeout falls through to the
 			' IsConnected test, which logs the failure.

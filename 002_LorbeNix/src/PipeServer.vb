@@ -40,21 +40,30 @@ Public Class PipeServer
         Listener.Join(2000)
     End Sub
 
+    ''' <summary>
+    ''' The next listener is opened before a reply goes out, so the pipe never closes between two
+    ''' clients and a client waiting meanwhile is served next.
+    ''' </summary>
     Private Sub Listen()
+        Dim Pipe As NamedPipeServerStream = Nothing
         Do While Running
             Try
-                Using Pipe As New NamedPipeServerStream(PipeName, PipeDirection.InOut, 1)
-                    Pipe.WaitForConnection()
+                If Pipe Is Nothing Then Pipe = New NamedPipeServerStream(PipeName, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances)
+                Pipe.WaitForConnection()
+                Using Connected As NamedPipeServerStream = Pipe
+                    Pipe = Nothing
                     If Running Then
-                        Dim Request As String = New StreamReader(Pipe).ReadLine()
-                        Dim Writer As New StreamWriter(Pipe) With {.AutoFlush = True}
-                        Writer.WriteLine("encrypted:" & servicehelper.encrypt(Replace(Answer(Request), vbCrLf, "{{{vbcrlf}}}"), PipeKey))
+                        Pipe = New NamedPipeServerStream(PipeName, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances)
+                        Dim Request As String = New StreamReader(Connected).ReadLine()
+                        Dim Writer As New StreamWriter(Connected) With {.AutoFlush = True}
+                        Writer.WriteLine("encrypted:" & servicehelper.encrypt(Answer(Request).Replace(vbCrLf, "{{{vbcrlf}}}"), PipeKey))
                     End If
                 End Using
             Catch ex As Exception
                 Logge.logge("PipeServer: " & ex.Message)
             End Try
         Loop
+        If Pipe IsNot Nothing Then Pipe.Dispose()
     End Sub
 
     ''' <summary>
