@@ -67,6 +67,7 @@ Public Sub AddToStack(ByVal para As String)
                 ' of storing anything.
                 Logge.logge("Removing " & Call1 & " from stack")
                 MyList.Remove(Found)
+                LastAdd = ""
             End If
         End If
     End If

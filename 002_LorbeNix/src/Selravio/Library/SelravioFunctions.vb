@@ -1,3 +1,4 @@
+Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports LorbeNix
@@ -29,17 +30,29 @@ Namespace Global.Selravio.Library
             Return If(Environment.Is64BitOperatingSystem, 64, 32)
         End Function
 
+        <DllImport("wtsapi32.dll", CharSet:=CharSet.Unicode)> Private Function WTSEnumerateProcessesW(hServer As IntPtr, Reserved As Integer, Version As Integer, ByRef ppProcessInfo As IntPtr, ByRef pCount As Integer) As Boolean
+        End Function
+        <DllImport("wtsapi32.dll")> Private Sub WTSFreeMemory(pMemory As IntPtr)
+        End Sub
+
         ''' <summary>
-        ''' Ends the programs of a session before it is logged off or Windows goes down. System
-        ''' processes and the service itself are spared.
+        ''' Ends the programs of a session, as wtsapi32 lists them (WTS_PROCESS_INFO: session id,
+        ''' process id, name, SID), before it is logged off or Windows goes down. System processes
+        ''' and the service itself are spared.
         ''' </summary>
         Public Sub KillAppsFromSession(ByVal SessionID As Integer)
             On Error Resume Next
-            Dim Spared() As String = {"system", "idle", "smss", "csrss", "wininit", "winlogon", "services", "lsass", "svchost", "dwm", "fontdrvhost", "logonui"}
-            For Each p As Process In Process.GetProcesses()
-                Err.Clear()
-                If p.SessionId = SessionID And Err.Number = 0 And p.Id <> Process.GetCurrentProcess.Id And Array.IndexOf(Spared, LCase(p.ProcessName)) = -1 Then p.Kill()
-            Next
+            Dim Spared() As String = {"system", "idle", "smss.exe", "csrss.exe", "wininit.exe", "winlogon.exe", "services.exe", "lsass.exe", "svchost.exe", "dwm.exe", "fontdrvhost.exe", "logonui.exe"}
+            Dim pInfo As IntPtr = IntPtr.Zero, Count As Integer = 0
+            If WTSEnumerateProcessesW(IntPtr.Zero, 0, 1, pInfo, Count) Then
+                For i As Integer = 0 To Count - 1
+                    Dim pEntry As IntPtr = IntPtr.Add(pInfo, i * (8 + 2 * IntPtr.Size))
+                    Dim ProcessID As Integer = Marshal.ReadInt32(pEntry, 4)
+                    Dim ProcessName As String = LCase(Marshal.PtrToStringUni(Marshal.ReadIntPtr(pEntry, 8)))
+                    If Marshal.ReadInt32(pEntry) = SessionID And ProcessID <> Process.GetCurrentProcess.Id And Array.IndexOf(Spared, ProcessName) = -1 Then Process.GetProcessById(ProcessID).Kill()
+                Next
+                WTSFreeMemory(pInfo)
+            End If
             Err.Clear()
         End Sub
 
