@@ -9,7 +9,7 @@ Public Class MyStack
 Private MyList As New List(Of String)
 ''' <summary>
 ''' Holds the last string passed to AddToStack. FindInStack and GetFromStack check it first, and
-''' RemoveFromStack clears it.
+''' RemoveFromStack and the delete of a bare key clear it.
 ''' </summary>
 Private LastAdd As String = ""
 
