@@ -15,8 +15,9 @@ Public Module Logge
             If servicehelper.RegRead("HKLM\Software\Selravio\pdf\debug") <> "1" And servicehelper.RegRead("HKLM\Software\Selravio\CSP\debug") <> "1" Then Exit Sub
             SyncLock LogLock
                 If LogWriter Is Nothing Then
-                    If SelravioFunctions.SystemDir(32) = "" Then Exit Sub
-                    LogWriter = New IO.StreamWriter(SelravioFunctions.SystemDir(32) & "alocsp." & Process.GetCurrentProcess.Id & ".plog.txt", True) With {.AutoFlush = True}
+                    Dim sysdir As String = SelravioFunctions.SystemDir(32)
+                    If sysdir = "" Then Exit Sub
+                    LogWriter = New IO.StreamWriter(sysdir & "alocsp." & Process.GetCurrentProcess.Id & ".plog.txt", True) With {.AutoFlush = True}
                 End If
                 LogWriter.WriteLine(JalroMex.NET.PlainHelper.SecondsFromMidnight & ": " & Text)
             End SyncLock

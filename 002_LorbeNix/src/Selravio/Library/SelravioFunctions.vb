@@ -32,8 +32,6 @@ Namespace Global.Selravio.Library
 
         <DllImport("wtsapi32.dll", CharSet:=CharSet.Unicode)> Private Function WTSEnumerateProcessesW(hServer As IntPtr, Reserved As Integer, Version As Integer, ByRef ppProcessInfo As IntPtr, ByRef pCount As Integer) As Boolean
         End Function
-        <DllImport("wtsapi32.dll")> Private Sub WTSFreeMemory(pMemory As IntPtr)
-        End Sub
 
         ''' <summary>
         ''' Ends the programs of a session, as wtsapi32 lists them (WTS_PROCESS_INFO: session id,
@@ -43,15 +41,15 @@ Namespace Global.Selravio.Library
         Public Sub KillAppsFromSession(ByVal SessionID As Integer)
             On Error Resume Next
             Dim Spared() As String = {"system", "idle", "smss.exe", "csrss.exe", "wininit.exe", "winlogon.exe", "services.exe", "lsass.exe", "svchost.exe", "dwm.exe", "fontdrvhost.exe", "logonui.exe"}
-            Dim pInfo As IntPtr = IntPtr.Zero, Count As Integer = 0
+            Dim pInfo As IntPtr = IntPtr.Zero, Count As Integer = 0, OwnID As Integer = Process.GetCurrentProcess.Id
             If WTSEnumerateProcessesW(IntPtr.Zero, 0, 1, pInfo, Count) Then
                 For i As Integer = 0 To Count - 1
                     Dim pEntry As IntPtr = IntPtr.Add(pInfo, i * (8 + 2 * IntPtr.Size))
                     Dim ProcessID As Integer = Marshal.ReadInt32(pEntry, 4)
                     Dim ProcessName As String = LCase(Marshal.PtrToStringUni(Marshal.ReadIntPtr(pEntry, 8)))
-                    If Marshal.ReadInt32(pEntry) = SessionID And ProcessID <> Process.GetCurrentProcess.Id And Array.IndexOf(Spared, ProcessName) = -1 Then Process.GetProcessById(ProcessID).Kill()
+                    If Marshal.ReadInt32(pEntry) = SessionID And ProcessID <> OwnID And Array.IndexOf(Spared, ProcessName) = -1 Then Process.GetProcessById(ProcessID).Kill()
                 Next
-                WTSFreeMemory(pInfo)
+                WtsApi.WTSFreeMemory(pInfo)
             End If
             Err.Clear()
         End Sub

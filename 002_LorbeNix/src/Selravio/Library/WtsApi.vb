@@ -73,7 +73,7 @@ Namespace Global.Selravio.Library
         End Function
         <DllImport("wtsapi32.dll", CharSet:=CharSet.Unicode)> Private Shared Function WTSQuerySessionInformationW(hServer As IntPtr, SessionId As Integer, WTSInfoClass As Integer, ByRef ppBuffer As IntPtr, ByRef pBytesReturned As Integer) As Boolean
         End Function
-        <DllImport("wtsapi32.dll")> Private Shared Sub WTSFreeMemory(pMemory As IntPtr)
+        <DllImport("wtsapi32.dll")> Friend Shared Sub WTSFreeMemory(pMemory As IntPtr)
         End Sub
         <DllImport("wtsapi32.dll")> Private Shared Function WTSDisconnectSession(hServer As IntPtr, SessionId As Integer, bWait As Boolean) As Boolean
         End Function
