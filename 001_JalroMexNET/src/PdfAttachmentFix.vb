@@ -569,8 +569,8 @@ Friend NotInheritable Class PdfAttachmentFix
                     Dim canonical As FileSpecInfo = canonicalByName(fileSpecByNum(numEmbedded).FileName.ToLowerInvariant())
                     If Not usedNameTreeItems.Contains(canonical.ObjNum) Then
                         usedNameTreeItems.Add(canonical.ObjNum)
-                        ' the byte sequence in the pdf file in BIGENDIAN UNICODE (UTF-16 BE), each byte encoded as Latin1 character in the string
-                        Dim nameTreeString As String = Latin1.GetString(Encoding.BigEndianUnicode.GetBytes(canonical.FileName))
+                        ' the byte sequence in the pdf file: FE FF, then BIGENDIAN UNICODE (UTF-16 BE), each byte encoded as Latin1 character in the string
+                        Dim nameTreeString As String = ChrW(&HFE) & ChrW(&HFF) & Latin1.GetString(Encoding.BigEndianUnicode.GetBytes(canonical.FileName))
                         ' A name written as a literal string sorts by its own Latin-1 chars,
                         ' which are the same bytes as the written string.
                         If PdfString(canonical.FileName).StartsWith("(") Then
@@ -1030,8 +1030,8 @@ Friend NotInheritable Class PdfAttachmentFix
                             acc.Add(CByte(Convert.ToInt32(oct, 8) And &HFF))
                             i = j
                         Case CChar(vbCr), CChar(vbLf)
-                            ' line continuation
-                            i += 2
+                            ' line continuation; a CR LF pair counts as one line end
+                            i += If(e = vbCr AndAlso i + 2 < raw.Length - 1 AndAlso raw.Chars(i + 2) = vbLf, 3, 2)
                         Case Else
                             ' unknown escape: keep the escaped character
                             acc.Add(CByte(AscW(e) And &HFF))

@@ -42,13 +42,13 @@ ByVal szHelpDir As String) As Integer
     ByVal lCID As Integer, _
     ByVal tSysKind As System.Runtime.InteropServices.ComTypes.SYSKIND) _
     As Integer
-    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As Integer) As Integer
+    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As IntPtr) As Integer
 
-    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
+    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As IntPtr
 
-    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As Integer, ByVal lpProcName As String) As Integer
+    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
 
-    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As Integer, ByVal hWnd As Integer, ByVal Msg As UInteger, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Integer
+    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As IntPtr, ByVal Msg As UInteger, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Integer
 
     ''' <summary>
     ''' Pass "null" (any case) to undo the redirection; an empty subkey falls back to
@@ -164,14 +164,14 @@ ByVal szHelpDir As String) As Integer
 
     ''' <summary>
     ''' Resolves the oleaut32 export at run time through QuickInvoke; a return value of 0 counts as
-    ''' success.
+    ''' success, no return value (export missing or the call failed) as failure.
     ''' </summary>
     Public Function OaEnablePerUserRegistration() As Boolean
         On Error Resume Next
         Dim hr As Object = Nothing
         Dim sAPIDll As String = "oleaut32.dll"
         hr = QuickInvoke(sAPIDll, "OaEnablePerUserTLibRegistration", GetType(RegCOMServer.OaEnablePerUserTLibRegistration))
-        Return CBool(hr = 0)
+        Return hr IsNot Nothing AndAlso CBool(hr = 0)
     End Function
     ''' <summary>
     ''' Loads FileName, calls MethodName with no arguments through a delegate of
@@ -180,14 +180,14 @@ ByVal szHelpDir As String) As Integer
     ''' </summary>
     Private Function QuickInvoke(ByVal FileName As String, ByVal MethodName As String, ByVal DelegateFunctionType As Type) As Object
         On Error Resume Next
-        Dim procAddress As Integer = 0
-        Dim libAddress As Integer = 0
+        Dim procAddress As IntPtr = IntPtr.Zero
+        Dim libAddress As IntPtr = IntPtr.Zero
         Dim result As Object = Nothing
         libAddress = LoadLibrary(FileName)
-        If libAddress <> 0 Then
+        If libAddress <> IntPtr.Zero Then
             procAddress = GetProcAddress(libAddress, MethodName)
-            If procAddress <> 0 Then
-                result = Marshal.GetDelegateForFunctionPointer(CType(procAddress, IntPtr), DelegateFunctionType).DynamicInvoke(New Object(-1) {})
+            If procAddress <> IntPtr.Zero Then
+                result = Marshal.GetDelegateForFunctionPointer(procAddress, DelegateFunctionType).DynamicInvoke(New Object(-1) {})
             End If
             FreeLibrary(libAddress)
         End If
@@ -200,8 +200,8 @@ ByVal szHelpDir As String) As Integer
     ''' </summary>
     Public Function RegisterServer(ByRef DllServerPath As String, ByRef bRegister As Boolean, Optional ByVal RegisterGlobally As Boolean = True) As Boolean
         Dim bHKCRMapped As Boolean = False
-        Dim libPtr As Integer
-        Dim entryPtr As Integer
+        Dim libPtr As IntPtr
+        Dim entryPtr As IntPtr
         Dim res As Boolean = False
         If RegisterGlobally = False Then
             MapHKCLasses2HKCU("Software\Classes")
@@ -217,7 +217,7 @@ ByVal szHelpDir As String) As Integer
             End If
             ' A zero entry pointer (missing export or failed load) yields False without calling
             ' anything; a return of 0 (S_OK) is success.
-            If entryPtr <> 0 AndAlso CallWindowProc(entryPtr, 0, 0, 0, 0) = 0 Then
+            If entryPtr <> IntPtr.Zero AndAlso CallWindowProc(entryPtr, 0, 0, 0, 0) = 0 Then
                 res = True
             Else
                 res = False
@@ -229,7 +229,7 @@ ByVal szHelpDir As String) As Integer
             End If
         Finally
             Try
-                If libPtr Then FreeLibrary(libPtr)
+                If libPtr <> IntPtr.Zero Then FreeLibrary(libPtr)
 
                 If bHKCRMapped = True Then
                     bHKCRMapped = False

@@ -21,7 +21,12 @@ Module XRechnungVersionHelper
                     Then
                         ' Only a non-empty version stops the search, so a non-XRechnung XML lets
                         ' later candidates be tried.
-                        Dim ver As String = XRechnungVersionOfXml(IO.File.ReadAllText(foundFile.FileCompletePath))
+                        ' A file that cannot be read is skipped, so later attachments are still tried.
+                        Dim ver As String = ""
+                        Try
+                            ver = XRechnungVersionOfXml(IO.File.ReadAllText(foundFile.FileCompletePath))
+                        Catch ex As Exception
+                        End Try
                         If ver <> "" Then Return ver
                     End If
                 Next

@@ -60,4 +60,30 @@ Public Class LibraryTests
         End Try
         Assert.NotEqual("Grüße", wrong)
     End Sub
+
+    <Fact> Public Sub ComServer_MissingExportIsFailure()
+        ' oleaut32 is not to be had here, so the export cannot be called.
+        Assert.False(New RegCOMServer().OaEnablePerUserRegistration())
+    End Sub
+
+    <Fact> Public Sub PdfFix_NameTreeInByteOrder()
+        ' /AF lacks object 4, so the catalog and its name tree are rewritten; the hex name (FE FF ...)
+        ' sorts after "b.xml".
+        Dim objs As String() = {"<< /Type /Catalog /Names << /EmbeddedFiles << /Names [ (b.xml) 3 0 R <FEFF03A9> 4 0 R          ] >> >> /AF [ 3 0 R ] >>", Nothing,
+            "<< /Type /Filespec /F (b.xml) /UF (b.xml) /AFRelationship /Data /EF << /F 5 0 R >> >>",
+            "<< /Type /Filespec /F <FEFF03A9> /UF <FEFF03A9> /AFRelationship /Data /EF << /F 6 0 R >> >>",
+            "<< /Length 1 >>" & vbLf & "stream" & vbLf & "x" & vbLf & "endstream", "<< /Length 1 >>" & vbLf & "stream" & vbLf & "y" & vbLf & "endstream"}
+        Dim pdf As New StringBuilder("%PDF-1.7" & vbLf)
+        Dim xref As New StringBuilder("xref" & vbLf & "0 7" & vbLf & "0000000000 65535 f" & vbLf)
+        For n As Integer = 1 To objs.Length
+            If objs(n - 1) Is Nothing Then xref.Append("0000000000 00000 f" & vbLf) : Continue For
+            xref.Append(pdf.Length.ToString("D10") & " 00000 n" & vbLf)
+            pdf.Append(n & " 0 obj" & vbLf & objs(n - 1) & vbLf & "endobj" & vbLf)
+        Next
+        Dim start As Integer = pdf.Length
+        pdf.Append(xref).Append("trailer" & vbLf & "<< /Size 7 /Root 1 0 R >>" & vbLf & "startxref" & vbLf & start & vbLf & "%%EOF" & vbLf)
+        Dim repaired As String = Encoding.GetEncoding(28591).GetString(PdfAttachmentFix.RepairBytes(Encoding.GetEncoding(28591).GetBytes(pdf.ToString())))
+        Assert.Contains("/Names [ (b.xml) 3 0 R <FEFF03A9> 4 0 R ]", repaired)
+        Assert.Contains("/AF [ 3 0 R 4 0 R ]", repaired)
+    End Sub
 End Class
