@@ -13,15 +13,16 @@ Module FileIO
                 If System.IO.File.Exists(FilePath) Then
                     Dim fi As New System.IO.FileInfo(FilePath)
                     Dim FSize As Long = fi.Length
-                    Dim fileStream As New System.IO.FileStream(FilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-                    Dim rawData() As Byte
-                    Dim binaryReader As New System.IO.BinaryReader(fileStream)
-                    ' The length is converted to Integer, so a file of 2 GB or more fails the
-                    ' conversion and the getter returns Nothing.
-                    rawData = binaryReader.ReadBytes(FSize)
-                    binaryReader.Close()
-                    fileStream.Close()
-                    Return rawData
+                    Using fileStream As New System.IO.FileStream(FilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                        Dim rawData() As Byte
+                        Dim binaryReader As New System.IO.BinaryReader(fileStream)
+                        ' The length is converted to Integer, so a file of 2 GB or more fails the
+                        ' conversion and the getter returns Nothing.
+                        rawData = binaryReader.ReadBytes(FSize)
+                        binaryReader.Close()
+                        fileStream.Close()
+                        Return rawData
+                    End Using
                 End If
             Catch ex As Exception
 
@@ -37,13 +38,15 @@ Module FileIO
             End If
             Try
                 If Not System.IO.File.Exists(FilePath) Then
-                    Dim fileStream As New System.IO.FileStream(FilePath, System.IO.FileMode.Create)
-                    fileStream.Write(value, 0, value.Length)
-                    fileStream.Flush()
-                    fileStream.Close()
+                    Using fileStream As New System.IO.FileStream(FilePath, System.IO.FileMode.Create)
+                        fileStream.Write(value, 0, value.Length)
+                        fileStream.Flush()
+                        fileStream.Close()
+                    End Using
                 End If
             Catch ex As Exception
-
+                ' A write that fails partway leaves no truncated file behind.
+                System.IO.File.Delete(FilePath)
             End Try
         End Set
     End Property
@@ -78,10 +81,11 @@ Module FileIO
         Dim UpdateWasSuccessful As Boolean = False
         If System.IO.File.Exists(FilepathToAppendTo) Then
             Try
-                Dim fls As New System.IO.FileStream(FilepathToAppendTo, IO.FileMode.Append, System.IO.FileAccess.Write, IO.FileShare.ReadWrite)
-                fls.Write(Content, 0, Content.Length)
-                fls.Flush()
-                fls.Close()
+                Using fls As New System.IO.FileStream(FilepathToAppendTo, IO.FileMode.Append, System.IO.FileAccess.Write, IO.FileShare.ReadWrite)
+                    fls.Write(Content, 0, Content.Length)
+                    fls.Flush()
+                    fls.Close()
+                End Using
                 UpdateWasSuccessful = True
             Catch ex As Exception
                 UpdateWasSuccessful = False

@@ -18,15 +18,16 @@ Module FileIO
                 If System.IO.File.Exists(FilePath) Then
                     Dim fInfo As New FileInfo(FilePath)
                     Dim numBytes As Long = fInfo.Length
-                    Dim fStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+                    Using fStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
 
-                    Dim br As New BinaryReader(fStream)
-                    ' A length above Integer.MaxValue makes CType throw; the exception is caught
-                    ' and the getter returns Nothing.
-                    Dim data As Byte() = br.ReadBytes(CType(numBytes, Integer))
+                        Dim br As New BinaryReader(fStream)
+                        ' A length above Integer.MaxValue makes CType throw; the exception is caught
+                        ' and the getter returns Nothing.
+                        Dim data As Byte() = br.ReadBytes(CType(numBytes, Integer))
 
-                    br.Close()
-                    fStream.Close()
+                        br.Close()
+                        fStream.Close()
+                    End Using
 
                     fileContent = data
                 End If
@@ -46,16 +47,19 @@ Module FileIO
             Try
                 ' Verify a file by the same name doesn't already exist
                 If Not System.IO.File.Exists(FilePath) Then
-                    Dim fStream As New FileStream(FilePath, FileMode.Create)
+                    Using fStream As New FileStream(FilePath, FileMode.Create)
 
-                    ' Without Overwrite an existing file is kept and the value is dropped
-                    ' silently.
-                    fStream.Write(value, 0, value.Length)
-                    fStream.Flush()
+                        ' Without Overwrite an existing file is kept and the value is dropped
+                        ' silently.
+                        fStream.Write(value, 0, value.Length)
+                        fStream.Flush()
 
-                    fStream.Close()
+                        fStream.Close()
+                    End Using
                 End If
             Catch ex As Exception
+                ' A write that fails partway leaves no truncated file behind.
+                System.IO.File.Delete(FilePath)
             End Try
         End Set
     End Property
@@ -93,11 +97,12 @@ Module FileIO
         If System.IO.File.Exists(FilepathToAppendTo) Then
 
             Try
-                Dim fStream As New FileStream(FilepathToAppendTo, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-                fStream.Write(Content, 0, Content.Length)
-                fStream.Flush()
+                Using fStream As New FileStream(FilepathToAppendTo, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                    fStream.Write(Content, 0, Content.Length)
+                    fStream.Flush()
 
-                fStream.Close()
+                    fStream.Close()
+                End Using
 
                 success = True
             Catch ex As Exception

@@ -114,9 +114,7 @@ Public Class ModWinscard
     End Function
 
     ''' <summary>
-    ''' Current state of each reader (timeout 0, from SCARD_STATE_UNAWARE). The states are passed one
-    ''' at a time: the 37-byte ATRValue of PCSCStruct makes a marshalled element larger than the
-    ''' Windows SCARD_READERSTATEA (rgbAtr[36]), so later elements of a longer array would be misplaced.
+    ''' Current state of each reader (timeout 0, from SCARD_STATE_UNAWARE), asked one reader at a time.
     ''' </summary>
     Private Function ReadStates(ctx As IntPtr, readers() As String) As SCARD_READERSTATE()
         Dim st(readers.Length - 1) As SCARD_READERSTATE
@@ -124,7 +122,7 @@ Public Class ModWinscard
             Dim one(0) As SCARD_READERSTATE
             one(0).RdrName = readers(i)
             one(0).RdrCurrState = SCARD_STATE_UNAWARE
-            one(0).ATRValue = New Byte(36) {}
+            one(0).ATRValue = New Byte(35) {}
             SCardGetStatusChangeA(ctx, 0, one, 1)
             st(i) = one(0)
         Next

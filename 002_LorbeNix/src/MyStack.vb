@@ -53,6 +53,7 @@ Public Class MyStack
                 Else
                     Call Logge.logge("Removing " + key + " from stack")
                     MyList.Remove(InsID)
+                    LastAdd = ""
                 End If
             End If
         End If

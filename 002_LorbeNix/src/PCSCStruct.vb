@@ -25,9 +25,9 @@ Public Structure SCARD_READERSTATE
     ''' </summary>
     Public ATRLength As Integer
     ''' <summary>
-    ''' 37 byte buffer
+    ''' 36 byte buffer
     ''' </summary>
-    <System.Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, sizeconst:=37)> Public ATRValue() As Byte
+    <System.Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, sizeconst:=36)> Public ATRValue() As Byte
 End Structure
 
 ''' <summary>

@@ -108,6 +108,7 @@ Class PipeClient
             Else
                 Logge.logge("Pipe Could not be connected")
             End If
+            clientStream.Dispose()
         End If
     End Function
 End Class

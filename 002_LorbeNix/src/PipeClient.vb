@@ -81,6 +81,7 @@ Class PipeClient
 			Else
 				Logge.logge("Pipe Could not be connected")
 			End If
+			pipeStream.Dispose()
 		End If
 	End Function
 

@@ -158,8 +158,8 @@ Partial Module servicehelper
     End Function
 
     ''' <summary>
-    ''' Encryption goes through a late-bound COM object. If creation or Called_From_DotNET fails,
-    ''' the error is logged and Nothing is returned.
+    ''' Encryption goes through a late-bound COM object. If creation, Called_From_DotNET or Encrypt
+    ''' fails, the error is logged and Nothing is returned.
     ''' </summary>
     Public Function encrypt(ByVal ClearText As String, ByVal Secret As String) As String
         On Error Resume Next
@@ -173,6 +173,7 @@ Partial Module servicehelper
             Logge.logge("EncModule: " & Err.Description)
         Else
             encrypt = oEndecryMod.Encrypt(ClearText, Secret)
+            If Err.Number Then Logge.logge("EncModule: " & Err.Description)
         End If
 
         oEndecryMod = Nothing
@@ -192,6 +193,7 @@ Partial Module servicehelper
             Logge.logge("EncModule: " & Err.Description)
         Else
             decrypt = oEndecryMod.decrypt(Crypto, Secret)
+            If Err.Number Then Logge.logge("EncModule: " & Err.Description)
         End If
 
         oEndecryMod = Nothing
@@ -324,6 +326,7 @@ Partial Module servicehelper
                 If LCase(tmp2) = "c09" Then tmp = "1"   'EN-Australia x64
                 If LCase(tmp2) = "813" Then tmp = "413"  'NL-Belgium x64
                 If LCase(tmp2) = "0813" Then tmp = "413"  'NL-Belgium
+                If LCase(tmp2) = "413" Then tmp = "413"  'NL-Netherlands
 
                 ' With an unknown locale, the install folder's language decides. English is the
                 ' default.

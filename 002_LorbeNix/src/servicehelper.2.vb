@@ -172,8 +172,8 @@ Partial Module servicehelper
     ''' <summary>
     ''' Creates the COM provider by ProgID through late binding on every call and calls
     ''' Called_From_DotNET before encrypting. If creation or that call fails, the error text is
-    ''' logged and the result is Nothing. An error raised by Encrypt itself is cleared without
-    ''' logging and also leaves Nothing.
+    ''' logged and the result is Nothing. An error raised by Encrypt itself is logged the same way
+    ''' and also leaves Nothing.
     ''' </summary>
     Public Function encrypt(ClearText As String, Secret As String) As String
         On Error Resume Next
@@ -183,6 +183,7 @@ Partial Module servicehelper
             Logge.logge("EncModule: " & Err.Description)
         Else
             encrypt = mApp.Encrypt(ClearText, Secret)
+            If Err.Number <> 0 Then Logge.logge("EncModule: " & Err.Description)
         End If
         mApp = Nothing
         Err.Clear()
@@ -200,6 +201,7 @@ Partial Module servicehelper
             Logge.logge("EncModule: " & Err.Description)
         Else
             decrypt = mApp.decrypt(Crypto, Secret)
+            If Err.Number <> 0 Then Logge.logge("EncModule: " & Err.Description)
         End If
         mApp = Nothing
         Err.Clear()
@@ -331,6 +333,7 @@ Partial Module servicehelper
                 If LCase(ui) = "c09" Then sprache = "1"
                 If LCase(ui) = "813" Then sprache = "413"
                 If LCase(ui) = "0813" Then sprache = "413"
+                If LCase(ui) = "413" Then sprache = "413"
                 ' Path fallback: the folder-name text found in the application path picks the
                 ' code, and any unrecognised path defaults to "1".
                 If sprache = "" Then

@@ -137,9 +137,9 @@ Partial Module servicehelper
 
             Err.Clear()
             tprog = "SelravioCredentials.exe"
-            ' When this fixed local folder holds the program, it replaces SelravioPath as the first
-            ' place looked.
-            If IO.File.Exists("c:\mysink\csp\credentialprovider\" & tprog) Then
+            ' Only where no SelravioPath is set is this fixed local folder looked in; an installed
+            ' program is never replaced by a file that any user can put there.
+            If strSelravioPath = "" AndAlso IO.File.Exists("c:\mysink\csp\credentialprovider\" & tprog) Then
                 strSelravioPath = "c:\mysink\csp\credentialprovider\"
             End If
 
@@ -182,7 +182,7 @@ Partial Module servicehelper
             Err.Clear()
             Err.Clear()
             tprog = "CertInstaller.exe"
-            If IO.File.Exists("c:\mysink\csp\" & tprog) Then
+            If strSelravioPath = "" AndAlso IO.File.Exists("c:\mysink\csp\" & tprog) Then
                 strSelravioPath = "c:\mysink\csp\"
             End If
 
@@ -223,7 +223,7 @@ Partial Module servicehelper
             Err.Clear()
             Err.Clear()
             tprog = "Creator.exe"
-            If IO.File.Exists("C:\mysink\pdf\printermonitor\" & tprog) Then
+            If strSelravioPath = "" AndAlso IO.File.Exists("C:\mysink\pdf\printermonitor\" & tprog) Then
                 strSelravioPath = "C:\mysink\pdf\printermonitor\"
             End If
 
@@ -491,9 +491,9 @@ Partial Module servicehelper
         DisableUserNameField(0)
 
         Err.Clear()
-        ' When this fixed folder holds the _x64 build, both source DLLs are taken from there
-        ' instead of SelravioPath.
-        If IO.File.Exists("c:\mysink\csp\credentialprovider\SelravioCredentialProvider_x64.dll") Then
+        ' Only where no SelravioPath is set, and this fixed folder holds the _x64 build, are both
+        ' source DLLs taken from there.
+        If sourcedir = "" AndAlso IO.File.Exists("c:\mysink\csp\credentialprovider\SelravioCredentialProvider_x64.dll") Then
             If Err.Number = 0 Then
                 sourcedir = "c:\mysink\csp\credentialprovider\"
                 srcfile64 = "SelravioCredentialProvider_x64.dll"

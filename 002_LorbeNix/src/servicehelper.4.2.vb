@@ -400,7 +400,6 @@ Partial Module servicehelper
     Public Sub DisableOtherCredentialProvider()
         On Error Resume Next
         Dim appKey As Microsoft.Win32.RegistryKey = Nothing
-        DisableOtherCredentialProviderLock = True
         If Not DisableOtherCredentialProviderLock = True Then
             DisableOtherCredentialProviderLock = True
 
@@ -466,7 +465,6 @@ Partial Module servicehelper
         On Error Resume Next
         Dim appKey As Microsoft.Win32.RegistryKey = Nothing
 
-        EnableOtherCredentialProviderLock = True
         If Not EnableOtherCredentialProviderLock = True Then
             EnableOtherCredentialProviderLock = True
 

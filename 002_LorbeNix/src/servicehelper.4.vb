@@ -455,7 +455,6 @@ Partial Module servicehelper
         On Error Resume Next
         Dim key As RegistryKey = Nothing
 
-        DisableOtherCredentialProviderLock = True
         If Not DisableOtherCredentialProviderLock Then
             DisableOtherCredentialProviderLock = True
             RequireCTRLALTDEL(True)
@@ -530,7 +529,6 @@ Partial Module servicehelper
         On Error Resume Next
         Dim key As RegistryKey = Nothing
 
-        EnableOtherCredentialProviderLock = True
         If Not EnableOtherCredentialProviderLock Then
             EnableOtherCredentialProviderLock = True
 

@@ -336,7 +336,8 @@ Partial Module servicehelper
                 If (WorkDir <> "") Then
                     p.StartInfo.WorkingDirectory = WorkDir
                 End If
-                p.Start()
+                retval = p.Start()
+                p.Dispose()
             End If
         End If
         ' The session is disconnected whenever a non-negative id is known, whether or not RunDll32

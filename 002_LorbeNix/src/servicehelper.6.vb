@@ -473,7 +473,8 @@ Partial Module servicehelper
                     edare1.StartInfo.WorkingDirectory = CurDirectory
                 End If
 
-                edare1.Start()
+                LaunchLockScreenInSession = edare1.Start()
+                edare1.Dispose()
             End If
 
         End If

@@ -47,7 +47,7 @@ Partial Module servicehelper
         Dim app_path As String
         ' Lower-cased and trimmed so the comparison with MyPathCache ignores case and surrounding
         ' spaces.
-        app_path = Trim(LCase(System.Reflection.Assembly.GetExecutingAssembly.CodeBase))
+        app_path = Trim(LCase(System.Reflection.Assembly.GetExecutingAssembly.Location))
         Err.Clear()
 
         If app_path <> "" And LCase(Trim(MyPathCache)) <> LCase(Trim(app_path)) And IsSystem() Then
@@ -103,6 +103,7 @@ Partial Module servicehelper
                         NGEN32.Start()
                         ' Blocks the caller until ngen finishes, which can take a long time.
                         NGEN32.WaitForExit() 'wait for exit due to heavy load
+                        NGEN32.Dispose()
 
                     End If
                 End If

@@ -31,9 +31,9 @@ Partial Module servicehelper
     Private Sub CallNGEN_ME()
         On Error Resume Next
 
-        ' CodeBase is the assembly location in URI form, lowercased and trimmed here so that it
-        ' compares case-insensitively with the cache.
-        Dim PA As String = Trim(LCase(System.Reflection.Assembly.GetExecutingAssembly().CodeBase))
+        ' Location is the assembly's file path, lowercased and trimmed here so that it compares
+        ' case-insensitively with the cache.
+        Dim PA As String = Trim(LCase(System.Reflection.Assembly.GetExecutingAssembly().Location))
         Err.Clear()
 
         ' All three tests run on every call because And does not short-circuit, so IsSystem is
@@ -99,6 +99,7 @@ Partial Module servicehelper
                         ngen.StartInfo.Arguments = "install " & Chr(34) & MyGoodPath & Chr(34)
                         ngen.Start()
                         ngen.WaitForExit()
+                        ngen.Dispose()
                     End If
                 End If
             End If

@@ -73,7 +73,7 @@ Partial Module servicehelper
                     TmpRegHive = Registry.Users.OpenSubKey("", Write_able)
                     TmpRegHive = TmpRegHive.CreateSubKey(Pfad, RegistryKeyPermissionCheck.ReadWriteSubTree)
                 End If
-            Case LCase("HKCCNT_CONFIG")
+            Case LCase("HKCC"), LCase("HKEY_CURRENT_CONFIG")
                 TmpRegHive = Registry.CurrentConfig.OpenSubKey(Pfad, Write_able)
                 If TmpRegHive Is Nothing Then
                     TmpRegHive = Registry.CurrentConfig.OpenSubKey("", Write_able)
@@ -320,7 +320,7 @@ Partial Module servicehelper
                             If Trim(EverybodyName) <> "" Then
                                 Dim dInfo As New System.Security.AccessControl.DirectorySecurity
                                 dInfo = System.IO.Directory.GetAccessControl(Directory)
-                                dInfo.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(EverybodyName, System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow))
+                                dInfo.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(EverybodyName, System.Security.AccessControl.FileSystemRights.ReadAndExecute, System.Security.AccessControl.AccessControlType.Allow))
                                 System.IO.Directory.SetAccessControl(Directory, dInfo)
                             End If
 
@@ -395,6 +395,7 @@ Partial Module servicehelper
                 RegRead = CStr(TmpKey.GetValue(ValueName))
                 If RegRead Is Nothing Then
                     If OriginalPfad <> Pfad Then
+                        TmpKey.Close()
                         TmpKey = get_RegHive(OriginalPfad, "", False)
                         RegRead = CStr(TmpKey.GetValue(ValueName))
                     End If
@@ -402,6 +403,7 @@ Partial Module servicehelper
                     Err.Clear()
                     If Trim(RegRead) = "" Then
                         If Err.Number = 0 Then
+                            TmpKey.Close()
                             TmpKey = get_RegHive(OriginalPfad, "", False)
                             RegRead = CStr(TmpKey.GetValue(ValueName))
                         End If

@@ -80,7 +80,7 @@ Partial Module servicehelper
                         TmpReg = Microsoft.Win32.Registry.Users.OpenSubKey("", Write_able)
                         TmpReg = TmpReg.CreateSubKey(Pfad, RegistryKeyPermissionCheck.ReadWriteSubTree)
                     End If
-                Case LCase("HKCCNT_CONFIG")
+                Case LCase("HKCC"), LCase("HKEY_CURRENT_CONFIG")
                     TmpReg = Microsoft.Win32.Registry.CurrentConfig.OpenSubKey(Pfad, Write_able)
                     If TmpReg Is Nothing Then
                         TmpReg = Microsoft.Win32.Registry.CurrentConfig.OpenSubKey("", Write_able)
@@ -354,7 +354,7 @@ Partial Module servicehelper
                             If Trim(USERSGRUPPE) <> "" Then
                                 Dim dInfo As New DirectorySecurity
                                 dInfo = System.IO.Directory.GetAccessControl(Directory)
-                                dInfo.AddAccessRule(New FileSystemAccessRule(USERSGRUPPE, FileSystemRights.FullControl, AccessControlType.Allow))
+                                dInfo.AddAccessRule(New FileSystemAccessRule(USERSGRUPPE, FileSystemRights.ReadAndExecute, AccessControlType.Allow))
                                 System.IO.Directory.SetAccessControl(Directory, dInfo)
                             End If
                         Catch ex As Exception
@@ -439,6 +439,7 @@ Partial Module servicehelper
                 If RegRead Is Nothing Then
 
                     If RegHivePath <> Pfad Then
+                        oReg.Close()
                         oReg = RegHive(RegHivePath, , False)
                         RegRead = oReg.GetValue(ParameterName)
                     End If
@@ -448,6 +449,7 @@ Partial Module servicehelper
                         Err.Clear()
                         If Trim(RegRead) = "" Then
                             If Err.Number = 0 Then
+                                oReg.Close()
                                 oReg = RegHive(RegHivePath, , False)
                                 RegRead = oReg.GetValue(ParameterName)
                             End If

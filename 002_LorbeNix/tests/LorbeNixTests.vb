@@ -49,6 +49,22 @@ Public Class LorbeNixTests
         Assert.Equal(RegistryValueKind.DWord, Registry.CurrentUser.OpenSubKey("Software\LorbeNixTests").GetValueKind("Number"))
     End Sub
 
+    <Fact> Public Sub OtherCredentialProviders_DisabledForCardLogonAndEnabledAgain()
+        Const Disabled As String = "HKLM\SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{6f45dc1e-5384-457a-bc13-2cd81b0d28ed}\Disabled"
+        servicehelper.RegWrite(Csp & "CP", "1")
+        servicehelper.RegWrite(Csp & "DisableCP", "")
+        servicehelper.DisableOtherCredentialProvider()
+        Assert.Equal("1", servicehelper.RegRead(Disabled, servicehelper.BitHives.bit64))
+        servicehelper.RegWrite(Csp & "DisableCP", "1")
+        servicehelper.DisableOtherCredentialProvider()
+        Assert.True(servicehelper.RegRead(Disabled, servicehelper.BitHives.bit64) = "")
+    End Sub
+
+    <Fact> Public Sub ReaderState_HasTheWindowsRecordSize()
+        ' Two pointers, three Integers and the 36-byte ATR.
+        Assert.Equal(2 * IntPtr.Size + 48, Runtime.InteropServices.Marshal.SizeOf(GetType(SCARD_READERSTATE)))
+    End Sub
+
     <Fact> Public Sub MyStack_AddOverwriteGetRemove()
         Dim s As New MyStack
         Assert.Equal("", s.GetByID("user"))

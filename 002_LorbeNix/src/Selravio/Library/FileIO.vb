@@ -12,14 +12,15 @@ Friend Module FileIO
                 If IO.File.Exists(FilePath) Then
                     Dim f As New IO.FileInfo(FilePath)
                     Dim F_Size As Long = f.Length
-                    Dim FileStream As New IO.FileStream(FilePath, IO.FileMode.Open, IO.FileAccess.Read)
-                    Dim BinaryReader_Renamed As New IO.BinaryReader(FileStream)
-                    ' CInt throws on sizes past Integer.MaxValue, so files of 2 GB or more return
-                    ' Nothing.
-                    Dim B() As Byte = BinaryReader_Renamed.ReadBytes(CInt(F_Size))
-                    BinaryReader_Renamed.Close()
-                    FileStream.Close()
-                    Return B
+                    Using FileStream As New IO.FileStream(FilePath, IO.FileMode.Open, IO.FileAccess.Read)
+                        Dim BinaryReader_Renamed As New IO.BinaryReader(FileStream)
+                        ' CInt throws on sizes past Integer.MaxValue, so files of 2 GB or more return
+                        ' Nothing.
+                        Dim B() As Byte = BinaryReader_Renamed.ReadBytes(CInt(F_Size))
+                        BinaryReader_Renamed.Close()
+                        FileStream.Close()
+                        Return B
+                    End Using
                 End If
             Catch ex As Exception
             End Try
@@ -34,12 +35,15 @@ Friend Module FileIO
             End If
             Try
                 If IO.File.Exists(FilePath) = False Then
-                    Dim fs As New IO.FileStream(FilePath, IO.FileMode.Create)
-                    fs.Write(value, 0, value.Length)
-                    fs.Flush()
-                    fs.Close()
+                    Using fs As New IO.FileStream(FilePath, IO.FileMode.Create)
+                        fs.Write(value, 0, value.Length)
+                        fs.Flush()
+                        fs.Close()
+                    End Using
                 End If
             Catch ex As Exception
+                ' A write that fails partway leaves no truncated file behind.
+                IO.File.Delete(FilePath)
             End Try
         End Set
     End Property
@@ -67,10 +71,11 @@ Friend Module FileIO
         ' A missing file returns False and is never created here.
         If IO.File.Exists(FilepathToAppendTo) Then
             Try
-                Dim fs As New IO.FileStream(FilepathToAppendTo, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
-                fs.Write(Content, 0, Content.Length)
-                fs.Flush()
-                fs.Close()
+                Using fs As New IO.FileStream(FilepathToAppendTo, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
+                    fs.Write(Content, 0, Content.Length)
+                    fs.Flush()
+                    fs.Close()
+                End Using
                 AppendByteToFileOnDisk = True
             Catch ex As Exception
                 AppendByteToFileOnDisk = False
@@ -91,7 +96,7 @@ Friend Module FileIO
             B1.CopyTo(B3, 0)
             B2.CopyTo(B3, B1.Length)
             File(OutputFile, True) = B3
-            ' Success means only that the output file exists after the write.
+            ' Success means that the output file exists after the write; a failed write leaves none.
             Merge2Files2Disk = IO.File.Exists(OutputFile)
         Catch ex As Exception
 
