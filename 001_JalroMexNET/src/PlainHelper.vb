@@ -111,8 +111,9 @@ Public Module PlainHelper
             Case "HKCR", "HKEY_CLASSES_ROOT" : rh = RegistryHive.ClassesRoot
             Case "HKU", "HKEY_USERS" : rh = RegistryHive.Users
         End Select
-        Dim rkBase As RegistryKey = RegistryKey.OpenBaseKey(rh, If(Force32Bit, RegistryView.Registry32, RegistryView.Default))
-        Return If(Create, rkBase.CreateSubKey(Mid(sKey, Len(sHive) + 2)), rkBase.OpenSubKey(Mid(sKey, Len(sHive) + 2)))
+        Using rkBase As RegistryKey = RegistryKey.OpenBaseKey(rh, If(Force32Bit, RegistryView.Registry32, RegistryView.Default))
+            Return If(Create, rkBase.CreateSubKey(Mid(sKey, Len(sHive) + 2)), rkBase.OpenSubKey(Mid(sKey, Len(sHive) + 2)))
+        End Using
     End Function
 
     Public Function SecondsFromMidnight() As Long

@@ -50,7 +50,7 @@ Namespace Global.Selravio.Library
                 End If
                 CloseHandle(hToken)
             End If
-            ExitWindows = ExitWindowsEx(CInt(Options), SHTDN_REASON_MAJOR_OTHER Or 0)
+            ExitWindows = ExitWindowsEx(CInt(Options), SHTDN_REASON_MAJOR_OTHER)
         End Function
     End Class
 
