@@ -16,18 +16,18 @@ Public Class easyXMP
     ''' </summary>
     Public Shared Function XMP_AddZUGFeRD(ByVal XMPData() As Byte, Optional ByVal ZProfile As ZUGFeRDProfile = ZUGFeRDProfile.comfort, Optional ByVal VersionSTR As String = "1p0", Optional ByRef ZugObject As Object = Nothing) As Byte()
         On Error Resume Next
-        Dim dummyXMP() As Byte = {}
-        Dim sdXMP() As Byte = {}
-        Dim sOUT() As Byte = {}
-        Dim dummyXMP2() As Byte = {}, sDummy() As Byte = {}
-        Dim sFrom() As Byte, sTo() As Byte, sFrom2() As Byte, sTo2() As Byte
+        Dim prefixXMP() As Byte = {}
+        Dim resultXMP() As Byte = {}
+        Dim elementXMP() As Byte = {}
+        Dim suffixXMP() As Byte = {}, newElementXMP() As Byte = {}
+        Dim sFrom() As Byte, sTo() As Byte, sTo2() As Byte
         Dim lFrompos As Long = 0, lBytes2Remove As Long = 0, lTopos As Long = 0
         Dim sXMP As String = System.Text.Encoding.UTF8.GetString(XMPData)
         sFrom = System.Text.Encoding.UTF8.GetBytes("<x:xmpmeta")
         sTo = System.Text.Encoding.UTF8.GetBytes("</x:xmpmeta")
         sTo2 = System.Text.Encoding.UTF8.GetBytes(">")
 
-        XMP_AddZUGFeRD = dummyXMP2
+        XMP_AddZUGFeRD = {}
         If XMPData Is Nothing Then
             Exit Function
         End If
@@ -58,21 +58,21 @@ Public Class easyXMP
             XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, ZProfile, VersionSTR, ZugObject)
             Exit Function
         End If
-        Array.Resize(dummyXMP, lFrompos)
-        Array.Copy(XMPData, 0, dummyXMP, 0, lFrompos)
-        Array.Resize(sOUT, lBytes2Remove)
-        Array.Copy(XMPData, lFrompos, sOUT, 0, lBytes2Remove)
-        Array.Resize(dummyXMP2, XMPData.Length - lTopos - 1)
-        Array.Copy(XMPData, lFrompos + lBytes2Remove, dummyXMP2, 0, XMPData.Length - lTopos - 1)
-        sDummy = XMP.XMP_AddZUGFeRD(sOUT, ZProfile, VersionSTR, ZugObject)
-        If sDummy Is Nothing Then
+        Array.Resize(prefixXMP, lFrompos)
+        Array.Copy(XMPData, 0, prefixXMP, 0, lFrompos)
+        Array.Resize(elementXMP, lBytes2Remove)
+        Array.Copy(XMPData, lFrompos, elementXMP, 0, lBytes2Remove)
+        Array.Resize(suffixXMP, XMPData.Length - lTopos - 1)
+        Array.Copy(XMPData, lFrompos + lBytes2Remove, suffixXMP, 0, XMPData.Length - lTopos - 1)
+        newElementXMP = XMP.XMP_AddZUGFeRD(elementXMP, ZProfile, VersionSTR, ZugObject)
+        If newElementXMP Is Nothing Then
             XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, ZProfile, VersionSTR, ZugObject)
             Exit Function
         End If
         Err.Clear()
         ' A result no longer than the extracted element counts as nothing inserted, so the
         ' whole-packet path is used instead.
-        If sDummy.Length <= sOUT.Length Then
+        If newElementXMP.Length <= elementXMP.Length Then
             XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, ZProfile, VersionSTR, ZugObject)
             Exit Function
         End If
@@ -80,11 +80,11 @@ Public Class easyXMP
             XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, ZProfile, VersionSTR, ZugObject)
             Exit Function
         End If
-        Array.Resize(sdXMP, dummyXMP.Length + sDummy.Length + dummyXMP2.Length)
-        Array.Copy(dummyXMP, 0, sdXMP, 0, dummyXMP.Length)
-        Array.Copy(sDummy, 0, sdXMP, dummyXMP.Length, sDummy.Length)
-        Array.Copy(dummyXMP2, 0, sdXMP, dummyXMP.Length + sDummy.Length, dummyXMP2.Length)
-        XMP_AddZUGFeRD = sdXMP
+        Array.Resize(resultXMP, prefixXMP.Length + newElementXMP.Length + suffixXMP.Length)
+        Array.Copy(prefixXMP, 0, resultXMP, 0, prefixXMP.Length)
+        Array.Copy(newElementXMP, 0, resultXMP, prefixXMP.Length, newElementXMP.Length)
+        Array.Copy(suffixXMP, 0, resultXMP, prefixXMP.Length + newElementXMP.Length, suffixXMP.Length)
+        XMP_AddZUGFeRD = resultXMP
         Err.Clear()
     End Function
     Public Sub MyHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
