@@ -399,7 +399,7 @@ Friend NotInheritable Class PdfAttachmentFix
 
             Dim canonicalByName As New Dictionary(Of String, FileSpecInfo)
             Dim patches As New List(Of KeyValuePair(Of Integer, String))
-            Dim intentionalDuplicate As Boolean = False
+            Dim rewriteCatalog As Boolean = False
 
             For Each lname As String In groupOrder
                 Dim candidates As List(Of FileSpecInfo) = groups(lname)
@@ -523,7 +523,7 @@ Friend NotInheritable Class PdfAttachmentFix
 
                 End If
                 If candidates.Count > 1 Then
-                    intentionalDuplicate = True
+                    rewriteCatalog = True
                 End If
             Next
 
@@ -552,9 +552,7 @@ Friend NotInheritable Class PdfAttachmentFix
                     If repairedAfOrd(i) <> afrelations(i) Then afOrderUnchanged = False
                 Next
             End If
-            ' From here on the flag means that the catalog and name tree must be rewritten; it
-            ' is no longer only about duplicates.
-            If Not afOrderUnchanged Then intentionalDuplicate = True
+            If Not afOrderUnchanged Then rewriteCatalog = True
 
             Dim repairedNamesTree As String = namesTreeStr
             If namesTreeStr <> "" Then
@@ -598,23 +596,23 @@ Friend NotInheritable Class PdfAttachmentFix
                 End If
                 repairedNamesTree = sb.ToString()
                 ' A difference only in whitespace does not force a rewrite.
-                If NormalizeWs(repairedNamesTree) <> NormalizeWs(namesTreeStr) Then intentionalDuplicate = True
+                If NormalizeWs(repairedNamesTree) <> NormalizeWs(namesTreeStr) Then rewriteCatalog = True
             End If
 
-            If intentionalDuplicate Then
+            If rewriteCatalog Then
                 ' Only if something will be changed
-                Dim bNew As String = "/AF [ "
+                Dim newAf As String = "/AF [ "
                 For Each N As Integer In repairedAfOrd
-                    bNew &= N & " 0 R "
+                    newAf &= N & " 0 R "
                 Next
-                bNew &= "]"
+                newAf &= "]"
                 Dim a As String = catDict
                 If afaMatch.Success Then
-                    a = a.Replace(afaMatch.Value, bNew)
+                    a = a.Replace(afaMatch.Value, newAf)
                 Else
                     ' ReadDict always returns text starting with "<<", so the new /AF goes
                     ' directly after the opening delimiter.
-                    a = a.Insert(a.IndexOf("<<") + 2, vbLf & bNew)
+                    a = a.Insert(a.IndexOf("<<") + 2, vbLf & newAf)
                 End If
 
                 ' A name tree written inline in the catalog is replaced inside the catalog
@@ -650,7 +648,7 @@ Friend NotInheritable Class PdfAttachmentFix
                     End If
                 End If
             End If
-            If intentionalDuplicate Then
+            If rewriteCatalog Then
                 ' Prune unreferenced Filespecs after our pdf repair because they are orphans at this stage
                 ' so will become a no_longer_exists object
 
