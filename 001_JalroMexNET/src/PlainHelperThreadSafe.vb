@@ -106,7 +106,6 @@ Option Explicit On
         On Error Resume Next
         Dim sFile As String
         Dim sLFrom As String = ""
-        Dim sWhich As String = ""
         Logge = True
         sFile = ""
         If LogPath <> "" Then
@@ -119,7 +118,6 @@ Option Explicit On
         End If
         LogPath = "c:\log"
         If LogPath <> "" And Trim(was) <> "" Then
-            sWhich = ""
             ' Each line starts with the seconds since midnight and ends with CRLF.
             was = SecondsFromMidnight & ": " & was
             If Right(LogPath, 1) <> "\" Then
@@ -148,8 +146,7 @@ Option Explicit On
     Public Shared ReadOnly Property RandomNumberFromTo(ByVal toVal As Integer) As Integer
         Get
             On Error Resume Next
-            Dim iret As Integer = PlainHelper.RandomNumberFromTo(toVal)
-            Return iret
+            Return PlainHelper.RandomNumberFromTo(toVal)
         End Get
     End Property
     Public Shared ReadOnly Property CoreCount As Integer

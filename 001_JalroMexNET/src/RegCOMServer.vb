@@ -102,7 +102,6 @@ ByVal szHelpDir As String) As Integer
             If ForAllProcesses Then
                 Environment.SetEnvironmentVariable("OAPERUSERTLIBREG", "1", EnvironmentVariableTarget.User)
             End If
-            strReg = ""
             strReg = Environment.GetEnvironmentVariable("OAPERUSERTLIBREG")
             If strReg = "1" Then
                 bReturn = True
@@ -140,11 +139,9 @@ ByVal szHelpDir As String) As Integer
                 ' rather than by path, so these are read from the library's attributes.
                 Dim pTypLibAttr As IntPtr
                 iTypeLib.GetLibAttr(pTypLibAttr)
-                Dim pTLA As New System.Runtime.InteropServices.ComTypes.TYPELIBATTR
-                pTLA = Marshal.PtrToStructure(pTypLibAttr, GetType(System.Runtime.InteropServices.ComTypes.TYPELIBATTR))
+                Dim pTLA As System.Runtime.InteropServices.ComTypes.TYPELIBATTR = Marshal.PtrToStructure(pTypLibAttr, GetType(System.Runtime.InteropServices.ComTypes.TYPELIBATTR))
                 iResult = UnRegisterTypeLib(pTLA.guid, pTLA.wMajorVerNum, pTLA.wMinorVerNum, pTLA.lcid, pTLA.syskind)
 
-                pTLA = Nothing
                 ' The attribute block belongs to the type library and must be released only after
                 ' the struct has been copied out of it.
                 iTypeLib.ReleaseTLibAttr(pTypLibAttr)
@@ -168,9 +165,7 @@ ByVal szHelpDir As String) As Integer
     ''' </summary>
     Public Function OaEnablePerUserRegistration() As Boolean
         On Error Resume Next
-        Dim hr As Object = Nothing
-        Dim sAPIDll As String = "oleaut32.dll"
-        hr = QuickInvoke(sAPIDll, "OaEnablePerUserTLibRegistration", GetType(RegCOMServer.OaEnablePerUserTLibRegistration))
+        Dim hr As Object = QuickInvoke("oleaut32.dll", "OaEnablePerUserTLibRegistration", GetType(RegCOMServer.OaEnablePerUserTLibRegistration))
         Return hr IsNot Nothing AndAlso CBool(hr = 0)
     End Function
     ''' <summary>
