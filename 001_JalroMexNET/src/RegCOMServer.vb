@@ -57,7 +57,7 @@ ByVal szHelpDir As String) As Integer
     ''' </summary>
     Public Function MapHKCLasses2HKCU(Optional HKCUSubKey As String = "Software\Classes") As Boolean
         On Error Resume Next
-        Dim hResult As Integer = 0
+        Dim hKey As Integer = 0
         Dim iresult As Integer = 0
         Dim bReturn As Boolean = False
         If HKCUSubKey = "" Then
@@ -65,8 +65,8 @@ ByVal szHelpDir As String) As Integer
         End If
         If LCase(HKCUSubKey) = "null" Then
             iresult = RegOverridePredefKey(HKEY_CLASSES_ROOT, 0)
-            RegCloseKey(hResult)
-            If iresult = 0 Then
+            RegCloseKey(hKey)
+            If iresult = ERROR_SUCCESS Then
                 bReturn = True
             End If
         Else
@@ -74,11 +74,11 @@ ByVal szHelpDir As String) As Integer
             SetOAPERUSERTLIBREG()
             ' The override is applied only if the key opened with a nonzero handle. Closing the
             ' handle afterwards does not undo the override.
-            iresult = RegOpenKeyEx(HKEY_CURRENT_USER, HKCUSubKey, 0, KEY_ALL_ACCESS, hResult)
-            If hResult <> 0 And iresult = 0 Then
-                iresult = RegOverridePredefKey(HKEY_CLASSES_ROOT, hResult)
-                RegCloseKey(hResult)
-                If iresult = 0 Then
+            iresult = RegOpenKeyEx(HKEY_CURRENT_USER, HKCUSubKey, 0, KEY_ALL_ACCESS, hKey)
+            If hKey <> 0 And iresult = ERROR_SUCCESS Then
+                iresult = RegOverridePredefKey(HKEY_CLASSES_ROOT, hKey)
+                RegCloseKey(hKey)
+                If iresult = ERROR_SUCCESS Then
                     bReturn = True
                 End If
             End If
