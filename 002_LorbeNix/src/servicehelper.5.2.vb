@@ -51,14 +51,12 @@ Partial Module servicehelper
 
     Public Sub StartServices()
         On Error Resume Next
-        Dim errDesc As String = ""
         ' The lock is set before the COM call, so a failed start is never retried in this process.
         If StartServicesLock <> "true" Then
             StartServicesLock = "true"
             Dim handler As Object
             handler = CreateObject("SelravioCredentials.provider")
             handler.StartScardServices()
-            errDesc = Err.Description
             handler = Nothing
         End If
         Err.Clear()

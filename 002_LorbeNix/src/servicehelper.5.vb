@@ -125,15 +125,12 @@ Partial Module servicehelper
     ''' </summary>
     Public Sub StartServices()
         On Error Resume Next
-        Dim tmp As String
-        tmp = ""
         ' The lock is set before the COM call, so a failed call is never retried.
         If StartServicesLock <> "true" Then
             StartServicesLock = "true"
             Dim ScardServices As Object
             ScardServices = CreateObject("SelravioCredentials.provider")
             ScardServices.StartScardServices()
-            tmp = Err.Description
             ScardServices = Nothing
         End If
         Err.Clear()
@@ -400,17 +397,17 @@ Partial Module servicehelper
             Dim cardID As String = ""
             Dim unamedom As String = ""
 
-            Dim username As String = ""
+            Dim storedCardID As String = ""
             Dim ret As String = ""
-            Dim readers As Integer
-            readers = CardReaderWithI2c
+            Dim readerIndex As Integer
+            readerIndex = CardReaderWithI2c
             ' Only reader indexes 0 to 9 are accepted; -1 from a failed lookup gives "" and no COM
             ' call is made.
-            If readers > -1 And readers < 10 Then
+            If readerIndex > -1 And readerIndex < 10 Then
                 Dim aObj As Object
                 aObj = CreateObject("SelravioCredentials.Provider")
                 aObj.Called_From_DotNET()
-                cardID = aObj.SmartCardNumber(readers)
+                cardID = aObj.SmartCardNumber(readerIndex)
                 If cardID <> "" Then
                     Logge.logge("found in FirstI2CCardID: " & cardID)
                     ret = cardID
@@ -433,10 +430,10 @@ Partial Module servicehelper
                     If unamedom <> "" Then unamedomCache = unamedom
                     If unamedom <> "" Then
                         Logge.logge("UNameDom is: " & unamedom)
-                        username = Trim(aObj.stack("CardID_" & unamedom))
+                        storedCardID = Trim(aObj.stack("CardID_" & unamedom))
                         ' Writes only when nothing is stored yet, so the first card seen for a
                         ' user stays until the stack entry is cleared.
-                        If username = "" And cardID <> "" Then
+                        If storedCardID = "" And cardID <> "" Then
                             aObj.stack("CardID_" & unamedom) = cardID
                         End If
                     End If

@@ -12,14 +12,13 @@ Partial Module servicehelper
             Dim IsCardReader As Boolean = False
             Dim CachedUCNstr As String = ""
             Dim TmpSeconds As String = ""
-            Dim tmplong As Integer = 99
+            Dim secondsDiff As Integer = 99
             Dim UseCachedUCN As Boolean = False
             Dim PipeUCNstr As String = ""
             Dim PipeSecondsstr As String = ""
             Dim loopCount As Integer = 0
 
             Logge.logge("finding UCN")
-            Dim RetStr As String = ""
 
             '' Cache User Code
             If UCNLock Then
@@ -50,8 +49,8 @@ Partial Module servicehelper
                         If (UCNTCacheSeconds <> "" And UCNTCache <> "") Then
                             TmpSeconds = SecondsSTR()
                             Err.Clear()
-                            tmplong = Math.Abs(CType(TmpSeconds, Long) - CType(UCNTCacheSeconds, Long))
-                            If (tmplong < 5 And Err.Number = 0) Then
+                            secondsDiff = Math.Abs(CType(TmpSeconds, Long) - CType(UCNTCacheSeconds, Long))
+                            If (secondsDiff < 5 And Err.Number = 0) Then
                                 UseCachedUCN = True
                                 CachedUCNstr = UCNTCache
                                 Logge.logge("Using UCN from Cache")
@@ -70,26 +69,26 @@ Partial Module servicehelper
                                     PipeSecondsstr = Trim(PipeSecondsstr)
                                     ' Err is cleared right before the conversion so that
                                     ' Err.Number reflects only this subtraction. If the conversion
-                                    ' fails, tmplong keeps its previous value, so Err.Number is
+                                    ' fails, secondsDiff keeps its previous value, so Err.Number is
                                     ' the only reliable rejection.
                                     Err.Clear()
-                                    tmplong = Math.Abs(CType(TmpSeconds, Long) - CType(PipeSecondsstr, Long))
-                                    If (tmplong < 5 And Err.Number = 0) Then
+                                    secondsDiff = Math.Abs(CType(TmpSeconds, Long) - CType(PipeSecondsstr, Long))
+                                    If (secondsDiff < 5 And Err.Number = 0) Then
                                         UseCachedUCN = True
                                         UCNTCache = PipeUCNstr
                                         UCNCache = PipeUCNstr
                                         CachedUCNstr = PipeUCNstr
                                         Logge.logge("Using UCN from PIPE Cache: " & CachedUCNstr)
                                     Else
-                                        Logge.logge("Pipe Cache to old: " & tmplong)
+                                        Logge.logge("Pipe Cache to old: " & secondsDiff)
                                     End If
                                 End If
                             End If
                         End If
                         If UseCachedUCN = False Then
-                            Dim TMPOBJ As Object = CreateObject("SelravioCredentials.Provider")
-                            TMPOBJ.Called_From_DotNET()
-                            If TMPOBJ.info > 0 Then
+                            Dim provider As Object = CreateObject("SelravioCredentials.Provider")
+                            provider.Called_From_DotNET()
+                            If provider.info > 0 Then
                                 ' Under On Error Resume Next, an error in the condition above
                                 ' resumes inside this block, so Err.Number has to be checked again
                                 ' before the result is used.
@@ -104,9 +103,9 @@ Partial Module servicehelper
 
                                     ' The no-cache flag is set only for this one call and reset
                                     ' right after it, so the shared COM state does not keep it.
-                                    TMPOBJ.RetrievContainerNameDoNotUseCache = RetrievContainerNameDoNotUseCache
-                                    CachedUCNstr = TMPOBJ.RetrievContainerName(UCNstr, configstr, lastconfigstr, IsCardReader)
-                                    TMPOBJ.RetrievContainerNameDoNotUseCache = False
+                                    provider.RetrievContainerNameDoNotUseCache = RetrievContainerNameDoNotUseCache
+                                    CachedUCNstr = provider.RetrievContainerName(UCNstr, configstr, lastconfigstr, IsCardReader)
+                                    provider.RetrievContainerNameDoNotUseCache = False
                                     UCNCardReader = ""
                                     ' A name is accepted only when IsCardReader comes back True;
                                     ' anything else is discarded.
@@ -117,12 +116,12 @@ Partial Module servicehelper
                                         ' lookup yields nothing.
                                         If (InStr(CachedUCNstr, "\\.\") > 0) Then
                                             Err.Clear()
-                                            If (TMPOBJ.RealUCN <> "") Then
+                                            If (provider.RealUCN <> "") Then
                                                 ' Same pattern: if reading RealUCN raised, execution
                                                 ' still lands here, and Err.Number decides whether
                                                 ' its value can be used.
                                                 If (Err.Number = 0) Then
-                                                    CachedUCNstr = TMPOBJ.RealUCN()
+                                                    CachedUCNstr = provider.RealUCN()
                                                     If (InStr(CachedUCNstr, "\\.\") > 0) Then
                                                         CachedUCNstr = "" : IsCardReader = False
                                                     End If
@@ -139,7 +138,7 @@ Partial Module servicehelper
                                     End If
                                 End If
                             End If
-                            TMPOBJ = Nothing
+                            provider = Nothing
                             ' When the card gave no usable code, the pipe cache is tried once
                             ' more, with the same 5-second freshness rule.
                             If CachedUCNstr = "" Then
@@ -152,15 +151,15 @@ Partial Module servicehelper
                                         PipeUCNstr = Trim(Right(PipeUCNstr, Len(PipeUCNstr) - Len(PipeSecondsstr) - 1))
                                         PipeSecondsstr = Trim(PipeSecondsstr)
                                         Err.Clear()
-                                        tmplong = Math.Abs(CType(TmpSeconds, Long) - CType(PipeSecondsstr, Long))
-                                        If (tmplong < 5 And Err.Number = 0) Then
+                                        secondsDiff = Math.Abs(CType(TmpSeconds, Long) - CType(PipeSecondsstr, Long))
+                                        If (secondsDiff < 5 And Err.Number = 0) Then
                                             UseCachedUCN = True
                                             UCNTCache = PipeUCNstr
                                             UCNCache = PipeUCNstr
                                             CachedUCNstr = PipeUCNstr
                                             Logge.logge("Using UCN from PIPE2 Cache: " & CachedUCNstr)
                                         Else
-                                            Logge.logge("Pipe Cache to old: " & tmplong)
+                                            Logge.logge("Pipe Cache to old: " & secondsDiff)
                                         End If
                                     End If
                                 End If
@@ -200,13 +199,13 @@ Partial Module servicehelper
                             PipeUCNstr = Trim(Right(PipeUCNstr, Len(PipeUCNstr) - Len(PipeSecondsstr) - 1))
                             PipeSecondsstr = Trim(PipeSecondsstr)
                             Err.Clear()
-                            tmplong = Math.Abs(CType(TmpSeconds, Long) - CType(PipeSecondsstr, Long))
-                            If (tmplong < 5 And Err.Number = 0) Then
+                            secondsDiff = Math.Abs(CType(TmpSeconds, Long) - CType(PipeSecondsstr, Long))
+                            If (secondsDiff < 5 And Err.Number = 0) Then
                                 UseCachedUCN = True
                                 CachedUCNstr = PipeUCNstr
                                 Logge.logge("Using UCN from PIPE3 Cache: " & CachedUCNstr)
                             Else
-                                Logge.logge("Pipe Cache to old5: " & tmplong)
+                                Logge.logge("Pipe Cache to old5: " & secondsDiff)
                             End If
                         End If
                     End If
@@ -215,10 +214,9 @@ Partial Module servicehelper
 
             End If
 
-            RetStr = CachedUCNstr
             Logge.logge("Leaving UCN with: " & CachedUCNstr)
 
-            Return (RetStr)
+            Return CachedUCNstr
         End Get
     End Property
     Function SecondsSTR() As String
@@ -254,9 +252,8 @@ Partial Module servicehelper
             StrSeconds = StrSeconds + Right(str1, 1) * 60 * 60 * 24 * 31 * 12
             str1 = Trim(Left(str1, Len(str1) - 1))
 
-            Dim ReturnStr As Long = StrSeconds
             Err.Clear()
-            Return (ReturnStr)
+            Return StrSeconds
         End Get
     End Property
 
@@ -269,7 +266,7 @@ Partial Module servicehelper
 
         ' Fields are joined with NUL characters, so the session id, card type and argument must
         ' not contain Chr(0).
-        Call PipeClient.Main("" + "doaction:" & CStr(SessionID) + Chr(0) + cardtype + Chr(0) + Argument)
+        Call PipeClient.Main("doaction:" & CStr(SessionID) + Chr(0) + cardtype + Chr(0) + Argument)
 
         Err.Clear()
     End Sub
@@ -280,7 +277,7 @@ Partial Module servicehelper
         If (SessionID < 0) Then SessionID = OOPCache.Session_ID
         Logge.logge("Calling StopAction for Session: " & SessionID)
 
-        Call PipeClient.Main("" + "stopaction:" & CStr(SessionID) + Chr(0) + cardtype + Chr(0) + Argument)
+        Call PipeClient.Main("stopaction:" & CStr(SessionID) + Chr(0) + cardtype + Chr(0) + Argument)
 
         Err.Clear()
     End Sub
@@ -419,41 +416,35 @@ Partial Module servicehelper
 
     Public ReadOnly Property Seconds2000() As Long
         Get
-            Dim tmp As Long = 0
-            Dim wrkDate1 As DateTime
-            Dim datey As DateTime
-            wrkDate1 = New DateTime(630822816000000000)
-            datey = DateTime.Now
-            Dim convDiff As Long = (datey.Ticks - wrkDate1.Ticks)
+            Dim baseDate As DateTime
+            Dim currentTime As DateTime
+            baseDate = New DateTime(630822816000000000)
+            currentTime = DateTime.Now
+            Dim convDiff As Long = (currentTime.Ticks - baseDate.Ticks)
             ' Ticks to whole seconds, truncating: 123,456,789 ticks is 12,345 ms, which is 12 s.
             ' Because it uses local DateTime.Now, a daylight-saving change shifts the result by an
             ' hour.
-            tmp = (convDiff \ 10000) \ 1000
-            Return (tmp)
+            Return (convDiff \ 10000) \ 1000
         End Get
     End Property
     Public ReadOnly Property Seconds2010() As Long
         Get
-            Dim tmp As Long = 0
-            Dim wrkDate1 As DateTime
-            Dim datey As DateTime
-            wrkDate1 = New DateTime(633979008000000000)
-            datey = DateTime.Now
-            Dim convDiff As Long = (datey.Ticks - wrkDate1.Ticks)
-            tmp = (convDiff \ 10000) \ 1000
-            Return (tmp)
+            Dim baseDate As DateTime
+            Dim currentTime As DateTime
+            baseDate = New DateTime(633979008000000000)
+            currentTime = DateTime.Now
+            Dim convDiff As Long = (currentTime.Ticks - baseDate.Ticks)
+            Return (convDiff \ 10000) \ 1000
         End Get
     End Property
     Public ReadOnly Property Seconds2012() As Long
         Get
-            Dim tmp As Long = 0
-            Dim wrkDate1 As DateTime
-            Dim datey As DateTime
-            wrkDate1 = New DateTime(634609728000000000)
-            datey = DateTime.Now
-            Dim convDiff As Long = (datey.Ticks - wrkDate1.Ticks)
-            tmp = (convDiff \ 10000) \ 1000
-            Return (tmp)
+            Dim baseDate As DateTime
+            Dim currentTime As DateTime
+            baseDate = New DateTime(634609728000000000)
+            currentTime = DateTime.Now
+            Dim convDiff As Long = (currentTime.Ticks - baseDate.Ticks)
+            Return (convDiff \ 10000) \ 1000
         End Get
     End Property
 
@@ -465,9 +456,6 @@ Partial Module servicehelper
             Dim Seconds As Integer = 0
             Dim Minutes As Integer = 0
             Dim Hours As Integer = 0
-            Dim Hourstr As String = ""
-            Dim Minutestr As String = ""
-            Dim Secondstr As String = ""
 
             ' The Long goes through a string into Int32. Values beyond Int32 raise, leave Seconds
             ' at 0 under Resume Next, and produce "00:00:00".
@@ -491,17 +479,11 @@ Partial Module servicehelper
             Seconds = Seconds - (Minutes * 60)
             If (Seconds < 0) Then Seconds = 0
 
-            Hourstr = Hours.ToString.PadLeft(2, _
-                        CType("0", Char))
-            Minutestr = Minutes.ToString.PadLeft(2, _
-                        CType("0", Char))
-            Secondstr = Seconds.ToString.PadLeft(2, _
-                        CType("0", Char))
             ' PadLeft only sets a minimum width, so 100 hours or more gives three or more digits.
             ReturnStr = Hours.ToString.PadLeft(2, _
-                        CType("0", Char)) & ":" & Minutes.ToString.PadLeft(2, _
-                        CType("0", Char)) & ":" & Seconds.ToString.PadLeft(2, _
-                        CType("0", Char))
+                        "0"c) & ":" & Minutes.ToString.PadLeft(2, _
+                        "0"c) & ":" & Seconds.ToString.PadLeft(2, _
+                        "0"c)
             ReturnStr = Replace(ReturnStr, "-", "0")
             Return ReturnStr
         End Get

@@ -159,7 +159,7 @@ Partial Module servicehelper
                         If appl.info > 0 Then
                             If Err.Number = 0 Then
 
-                                If CStr(UCNCardReader) <> "" Then
+                                If UCNCardReader <> "" Then
                                     eleprovider = UCNCardReader
                                 End If
                                 ' The no-cache flag is set on the provider only for this one call
@@ -464,17 +464,17 @@ Partial Module servicehelper
                     SessionID = Session_ID
                 End If
 
-                Dim edare1 As System.Diagnostics.Process
-                edare1 = New System.Diagnostics.Process()
+                Dim lockProcess As System.Diagnostics.Process
+                lockProcess = New System.Diagnostics.Process()
 
-                edare1.StartInfo.FileName = Runfile
-                edare1.StartInfo.Arguments = "User32.dll,LockWorkStation"
+                lockProcess.StartInfo.FileName = Runfile
+                lockProcess.StartInfo.Arguments = "User32.dll,LockWorkStation"
                 If CurDirectory <> "" Then
-                    edare1.StartInfo.WorkingDirectory = CurDirectory
+                    lockProcess.StartInfo.WorkingDirectory = CurDirectory
                 End If
 
-                LaunchLockScreenInSession = edare1.Start()
-                edare1.Dispose()
+                LaunchLockScreenInSession = lockProcess.Start()
+                lockProcess.Dispose()
             End If
 
         End If
@@ -665,9 +665,6 @@ Partial Module servicehelper
         Dim lMinuttes As Integer = 0
 
 
-        Dim lHourStr As String = ""
-        Dim lMinutStr As String = ""
-        Dim lSecondsStr As String = ""
         Dim lOutput As String = ""
 
         ' Values outside Integer range make Parse fail; Resume Next then leaves lSeconds at 0, and
@@ -721,12 +718,7 @@ Partial Module servicehelper
             lSeconds = 0
         End If
 
-        lHourStr = (lHours.ToString()).PadLeft(2, "0")
-        lMinutStr = (lMinuttes.ToString()).PadLeft(2, "0")
-        lSecondsStr = (lSeconds.ToString()).PadLeft(2, "0")
-
-        ' Builds the output from the numbers directly, so the padded strings above are not used.
-        lOutput = (CStr(lHours.ToString()).PadLeft(2, "0") & ":" & CStr(lMinuttes.ToString()).PadLeft(2, "0") & ":" & CStr(lSeconds.ToString()).PadLeft(2, "0"))
+        lOutput = (lHours.ToString().PadLeft(2, "0") & ":" & lMinuttes.ToString().PadLeft(2, "0") & ":" & lSeconds.ToString().PadLeft(2, "0"))
         ' Any stray minus sign in the text becomes a 0.
         lOutput = Replace(lOutput, "-", "0")
 

@@ -27,7 +27,6 @@ Partial Module servicehelper
         On Error Resume Next
 
         Dim objIdentity As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent()
-        Dim objPrincipal As System.Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(objIdentity)
 
         If (objIdentity.IsSystem) Then
             IsSystem = True
@@ -117,10 +116,8 @@ Partial Module servicehelper
     Public Sub WarmUpServiceClient()
         On Error Resume Next
 
-        Dim LocalPath = SelravioPath
         Dim TargetExecutable As String = ""
         Dim NormalPath = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Dim NormalExe As Process = Nothing
 
         Err.Clear()
         If System.IO.File.Exists(SelravioPath & "ServiceClient.exe") Then

@@ -17,7 +17,6 @@ Partial Module servicehelper
     Public Function IsSystem() As Boolean
         On Error Resume Next
         Dim id As WindowsIdentity = WindowsIdentity.GetCurrent()
-        Dim principal As WindowsPrincipal = New WindowsPrincipal(id)
 
         If id.IsSystem Then
             Return True
@@ -33,22 +32,22 @@ Partial Module servicehelper
 
         ' Location is the assembly's file path, lowercased and trimmed here so that it compares
         ' case-insensitively with the cache.
-        Dim PA As String = Trim(LCase(System.Reflection.Assembly.GetExecutingAssembly().Location))
+        Dim appPath As String = Trim(LCase(System.Reflection.Assembly.GetExecutingAssembly().Location))
         Err.Clear()
 
         ' All three tests run on every call because And does not short-circuit, so IsSystem is
         ' evaluated even when the path matches the cache.
-        If PA <> "" And LCase(Trim(MyPathCache)) <> LCase(Trim(PA)) And IsSystem() Then
-            If System.IO.File.Exists(PA) Then
+        If appPath <> "" And LCase(Trim(MyPathCache)) <> LCase(Trim(appPath)) And IsSystem() Then
+            If System.IO.File.Exists(appPath) Then
                 If Err.Number = 0 Then
                     ' InStr matches ".exe" anywhere in the path, not only as the extension.
-                    If InStr(LCase(PA), ".exe") > 0 Then
+                    If InStr(LCase(appPath), ".exe") > 0 Then
                         If Err.Number = 0 Then
                             ' The cache is set before ngen runs, so a compile that fails is not
                             ' retried in this process.
-                            MyPathCache = PA
+                            MyPathCache = appPath
 
-                            CallNGEN(PA)
+                            CallNGEN(appPath)
 
 
                             Err.Clear()
@@ -79,7 +78,7 @@ Partial Module servicehelper
     Private Sub CallNGEN(ByVal TobeCompiled As String)
         On Error Resume Next
 
-        Dim MyFramewworkPathSTR As String = ""
+        Dim MyFrameworkPathSTR As String = ""
         Dim MyFrameworkNGENpath As String = ""
         Dim ngen As Process = Nothing
         Dim MyGoodPath As String = ""
@@ -89,9 +88,9 @@ Partial Module servicehelper
                 If Err.Number = 0 Then
                     MyGoodPath = TobeCompiled
 
-                    MyFramewworkPathSTR = System.Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory()
+                    MyFrameworkPathSTR = System.Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory()
 
-                    MyFrameworkNGENpath = IO.Path.Combine(MyFramewworkPathSTR, "ngen.exe")
+                    MyFrameworkNGENpath = IO.Path.Combine(MyFrameworkPathSTR, "ngen.exe")
                     Err.Clear()
                     If IO.File.Exists(MyFrameworkNGENpath) Then
                         ngen = New Process()
@@ -113,11 +112,9 @@ Partial Module servicehelper
     Public Sub WarmUpServiceClient()
         On Error Resume Next
 
-        Dim MyGoodPath As String = SelravioPath
         Dim MyServiceClientPath As String = ""
 
         Dim ServiceClientPathCandidate As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Dim ngen As Process = Nothing
 
         Err.Clear()
 

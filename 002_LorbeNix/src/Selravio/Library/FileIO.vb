@@ -13,11 +13,11 @@ Friend Module FileIO
                     Dim f As New IO.FileInfo(FilePath)
                     Dim F_Size As Long = f.Length
                     Using FileStream As New IO.FileStream(FilePath, IO.FileMode.Open, IO.FileAccess.Read)
-                        Dim BinaryReader_Renamed As New IO.BinaryReader(FileStream)
+                        Dim reader As New IO.BinaryReader(FileStream)
                         ' CInt throws on sizes past Integer.MaxValue, so files of 2 GB or more return
                         ' Nothing.
-                        Dim B() As Byte = BinaryReader_Renamed.ReadBytes(CInt(F_Size))
-                        BinaryReader_Renamed.Close()
+                        Dim B() As Byte = reader.ReadBytes(CInt(F_Size))
+                        reader.Close()
                         FileStream.Close()
                         Return B
                     End Using
@@ -48,14 +48,14 @@ Friend Module FileIO
         End Set
     End Property
 
-    Public ReadOnly Property FileSTR(ByVal FilePath As String) As [String]
+    Public ReadOnly Property FileSTR(ByVal FilePath As String) As String
         Get
             Try
                 ' FileShare.ReadWrite lets this read a file that another stream still holds open
                 ' for writing.
                 Dim fs As New IO.FileStream(FilePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 Dim sr As New IO.StreamReader(fs)
-                Dim r As [String] = sr.ReadToEnd()
+                Dim r As String = sr.ReadToEnd()
                 sr.Close()
                 fs.Close()
                 Return r

@@ -87,7 +87,7 @@ Module SelravioCOMWrapper
 
         On Error Resume Next
         Dim Reader_No As Integer
-        Dim Err_Code As Object = Nothing
+        Dim cert As Object = Nothing
         Dim MyProvider As Object = Nothing
         Reader_No = -1
         Err.Clear()
@@ -107,11 +107,11 @@ Module SelravioCOMWrapper
             ReaderNo = -1
             Err.Clear()
 
-            Err_Code = MyProvider.CertWithAdminRights(IsPKI, Username, ReaderNo, ReaderName, UniqueContainerName)
+            cert = MyProvider.CertWithAdminRights(IsPKI, Username, ReaderNo, ReaderName, UniqueContainerName)
             If Err.Number <> 0 Or Not IsPKI Or Username = "" Then
                 ReaderNo = -1
                 Err.Clear()
-                Reader_No = MyProvider.CardWithAdminRights(IsPKI, Username, Err_Code, ReaderNo, ReaderName, UniqueContainerName)
+                Reader_No = MyProvider.CardWithAdminRights(IsPKI, Username, cert, ReaderNo, ReaderName, UniqueContainerName)
 
                 If (Err.Number <> 0) Or Reader_No < 0 Or Username = "" Then
                     ReaderNo = -1
@@ -119,15 +119,15 @@ Module SelravioCOMWrapper
                     Reader_No = MyProvider.ReaderWithAdminRights(IsPKI, Username, ReaderNo, ReaderName, UniqueContainerName)
                     If IsPKI And Err.Number = 0 And Reader_No > -1 And Not UniqueContainerName = "" Then
                         Err.Clear()
-                        Err_Code = MyProvider.ReaderWithAdminRightscert
-                        If Not Err_Code.serialnumber = "" Then
+                        cert = MyProvider.ReaderWithAdminRightscert
+                        If Not cert.serialnumber = "" Then
                             ' Standard-Zertifikat suchen
                             If Err.Number Then
-                                Err_Code = MyProvider.DefaultCertificate("", ReaderName)
+                                cert = MyProvider.DefaultCertificate("", ReaderName)
                             End If
                             ' -----------------------------             
                         Else
-                            Err_Code = MyProvider.DefaultCertificate("", ReaderName)
+                            cert = MyProvider.DefaultCertificate("", ReaderName)
                         End If
                     Else
                         ReaderNo = -1
@@ -139,7 +139,7 @@ Module SelravioCOMWrapper
         MyProvider = Nothing
 
         CardWithAdminRights = ReaderNo
-        Certificate = Err_Code
+        Certificate = cert
 
         Err.Clear()
 
