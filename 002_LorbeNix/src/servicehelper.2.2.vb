@@ -65,10 +65,10 @@ Partial Module servicehelper
             End If
         End If
         orgpath = Pfad
-        RegEdit = get_RegHive(Pfad, "", True)
+        RegEdit = RegHive(Pfad, "", True)
         If RegEdit Is Nothing Then
             If orgpath <> Pfad Then
-                RegEdit = get_RegHive(orgpath, "", True)
+                RegEdit = RegHive(orgpath, "", True)
                 If RegEdit Is Nothing Then
                 Else
                     RegEdit.SetValue(Wert, value, Microsoft.Win32.RegistryValueKind.String)
@@ -135,10 +135,10 @@ Partial Module servicehelper
         End If
 
         orgpath = Pfad
-        RegEdit = get_RegHive(Pfad, "", True)
+        RegEdit = RegHive(Pfad, "", True)
         If RegEdit Is Nothing Then
             If orgpath <> Pfad Then
-                RegEdit = get_RegHive(orgpath, "", True)
+                RegEdit = RegHive(orgpath, "", True)
                 If RegEdit Is Nothing Then
                 Else
                     RegEdit.SetValue(Wert, CStr(value), Microsoft.Win32.RegistryValueKind.DWord)

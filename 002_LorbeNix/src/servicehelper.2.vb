@@ -84,11 +84,11 @@ Partial Module servicehelper
         Pfad2 = Pfad
         ' The key is requested writable; a Nothing result means no value is written and the
         ' function returns False.
-        registry2 = get_RegHive(Pfad, "", True)
+        registry2 = RegHive(Pfad, "", True)
 
         If registry2 Is Nothing Then
             If Pfad2 <> Pfad Then
-                registry2 = get_RegHive(Pfad2, "", True)
+                registry2 = RegHive(Pfad2, "", True)
                 If registry2 Is Nothing Then
                 Else
                     registry2.SetValue(subkey, value, RegistryValueKind.String)
@@ -146,11 +146,11 @@ Partial Module servicehelper
             End If
         End If
         Pfad2 = Pfad
-        registry2 = get_RegHive(Pfad, "", True)
+        registry2 = RegHive(Pfad, "", True)
 
         If registry2 Is Nothing Then
             If Pfad2 <> Pfad Then
-                registry2 = get_RegHive(Pfad2, "", True)
+                registry2 = RegHive(Pfad2, "", True)
                 If registry2 Is Nothing Then
                 Else
                     registry2.SetValue(subkey, CStr(value), RegistryValueKind.DWord)

@@ -360,12 +360,12 @@ Partial Module servicehelper
         Err.Clear()
         ' Creates the vendor key and its CSP subkey under Software first, so the writes and
         ' deletes below have a key to work on.
-        key = get_RegHive("Software", "HKLM", True)
+        key = RegHive("Software", "HKLM", True)
         key.CreateSubKey("Selravio")
         key.Flush()
         key.Close()
         key = Nothing
-        key = get_RegHive("Software\Selravio", "HKLM", True)
+        key = RegHive("Software\Selravio", "HKLM", True)
         key.CreateSubKey("CSP")
         key.Flush()
         key.Close()
@@ -431,7 +431,7 @@ Partial Module servicehelper
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.Bit32, False)
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.bit64, True)
             Err.Clear()
-            key = get_RegHive("SOFTWARE\Selravio\CSP\", "HKLM", True)
+            key = RegHive("SOFTWARE\Selravio\CSP\", "HKLM", True)
             If key IsNot Nothing Then
                 If Err.Number = 0 Then
                     key.DeleteValue("DisableUserName")
@@ -442,7 +442,7 @@ Partial Module servicehelper
             key = Nothing
 
             Err.Clear()
-            key = get_RegHive("SOFTWARE\Wow6432Node\Selravio\CSP\", "HKLM", True)
+            key = RegHive("SOFTWARE\Wow6432Node\Selravio\CSP\", "HKLM", True)
             If key IsNot Nothing Then
                 If Err.Number = 0 Then
                     key.DeleteValue("DisableUserName")

@@ -191,9 +191,9 @@ Partial Module servicehelper
         ' even if the deletion below fails.
         If Trim(RegRead("HKLM\Software\Selravio\CSP\DoNotUseAgain", BitHives.Bit32)) = "1" Then
             RegWrite("HKLM\Software\Selravio\CSP\DoNotUseAgain", 0, BitHives.Bit32, False)
-            ' If get_RegHive yields Nothing, the calls on cspKey raise errors that On Error
+            ' If RegHive yields Nothing, the calls on cspKey raise errors that On Error
             ' Resume Next passes over.
-            Dim cspKey As RegistryKey = get_RegHive("Software\Selravio\CSP", "HKLM", True)
+            Dim cspKey As RegistryKey = RegHive("Software\Selravio\CSP", "HKLM", True)
             cspKey.DeleteValue("DoNotUseAgain")
             cspKey.Flush()
             cspKey.Close()
@@ -267,63 +267,63 @@ Partial Module servicehelper
                 ' Deletion goes leaf-first because RegistryKey.DeleteSubKey refuses a key that
                 ' still has subkeys, so ThreadingModel and InprocServer32 go before their
                 ' CLSID key. Each key is reopened from its parent and closed right after. A
-                ' missing key or a Nothing from get_RegHive raises an error that is passed
+                ' missing key or a Nothing from RegHive raises an error that is passed
                 ' over, so a second run still reaches the end.
-                Dim key As RegistryKey = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers", "HKLM", True)
+                Dim key As RegistryKey = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers", "HKLM", True)
                 key.DeleteSubKey("{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers", "HKLM", True)
                 key.DeleteSubKey("{781A7B48-79A7-4fcf-92CC-A6977171F1A8}")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Provider Filters", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Provider Filters", "HKLM", True)
                 key.DeleteSubKey("{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Provider Filters", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Provider Filters", "HKLM", True)
                 key.DeleteSubKey("{781A7B48-79A7-4fcf-92CC-A6977171F1A8}")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("CLSID\{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}\InprocServer32", "HKCR", True)
+                key = RegHive("CLSID\{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}\InprocServer32", "HKCR", True)
                 key.DeleteValue("ThreadingModel")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("CLSID\{781A7B48-79A7-4fcf-92CC-A6977171F1A8}\InprocServer32", "HKCR", True)
+                key = RegHive("CLSID\{781A7B48-79A7-4fcf-92CC-A6977171F1A8}\InprocServer32", "HKCR", True)
                 key.DeleteValue("ThreadingModel")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("CLSID\{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}", "HKCR", True)
+                key = RegHive("CLSID\{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}", "HKCR", True)
                 key.DeleteSubKey("InprocServer32")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("CLSID\{781A7B48-79A7-4fcf-92CC-A6977171F1A8}", "HKCR", True)
+                key = RegHive("CLSID\{781A7B48-79A7-4fcf-92CC-A6977171F1A8}", "HKCR", True)
                 key.DeleteSubKey("InprocServer32")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("CLSID", "HKCR", True)
+                key = RegHive("CLSID", "HKCR", True)
                 key.DeleteSubKey("{E8B2A609-F0EA-4b2d-98C2-153AF0427A95}")
                 key.Flush()
                 key.Close()
                 key = Nothing
 
-                key = get_RegHive("CLSID", "HKCR", True)
+                key = RegHive("CLSID", "HKCR", True)
                 key.DeleteSubKey("{781A7B48-79A7-4fcf-92CC-A6977171F1A8}")
                 key.Flush()
                 key.Close()
@@ -472,8 +472,8 @@ Partial Module servicehelper
             ' CredentialProviderAutoRemove may be "1". For example, AllowUP "1" with HH "1"
             ' still takes this branch.
             If Not allowUserPass = "1" And cpEnabled = "1" And Not disableCp = "1" And Not autoRemove = "1" Or hhSetting = "1" Then
-                key = get_RegHive(".DEFAULT\Software\Selravio\CP", "HKU", True)
-                ' get_RegHive may yield Nothing, hence the check before each write. Each of
+                key = RegHive(".DEFAULT\Software\Selravio\CP", "HKU", True)
+                ' RegHive may yield Nothing, hence the check before each write. Each of
                 ' the four provider keys below gets Disabled set to 1.
                 If key IsNot Nothing Then
                     key.SetValue("CredentialProviderFilter", 1)
@@ -482,7 +482,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{8bf9a910-a8ff-457f-999f-a5ca10b4a885}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{8bf9a910-a8ff-457f-999f-a5ca10b4a885}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 1)
                     key.Flush()
@@ -490,7 +490,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{25CBB996-92ED-457e-B28C-4774084BD562}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{25CBB996-92ED-457e-B28C-4774084BD562}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 1)
                     key.Flush()
@@ -498,7 +498,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{6f45dc1e-5384-457a-bc13-2cd81b0d28ed}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{6f45dc1e-5384-457a-bc13-2cd81b0d28ed}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 1)
                     key.Flush()
@@ -506,7 +506,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{AC3AC249-E820-4343-A65B-377AC634DC09}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{AC3AC249-E820-4343-A65B-377AC634DC09}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 1)
                     key.Flush()
@@ -541,7 +541,7 @@ Partial Module servicehelper
             ' CredentialProviderAutoRemove "1", or UninstallAll. For example, CP "1" with
             ' everything else unset leaves the provider keys untouched.
             If allowUserPass = "1" Or Not cpEnabled = "1" Or disableCp = "1" Or autoRemove = "1" Or UninstallAll Then
-                key = get_RegHive(".DEFAULT\Software\Selravio\CP", "HKU", True)
+                key = RegHive(".DEFAULT\Software\Selravio\CP", "HKU", True)
                 If key IsNot Nothing Then
                     key.SetValue("CredentialProviderFilter", 1)
                     key.Flush()
@@ -549,7 +549,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{8bf9a910-a8ff-457f-999f-a5ca10b4a885}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{8bf9a910-a8ff-457f-999f-a5ca10b4a885}", "HKLM", True)
                 If key IsNot Nothing Then
                     ' Disabled is set to 0 before it is deleted, so the provider reads as
                     ' enabled even if the deletion fails.
@@ -560,7 +560,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{25CBB996-92ED-457e-B28C-4774084BD562}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{25CBB996-92ED-457e-B28C-4774084BD562}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 0)
                     key.DeleteValue("Disabled")
@@ -569,7 +569,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{6f45dc1e-5384-457a-bc13-2cd81b0d28ed}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{6f45dc1e-5384-457a-bc13-2cd81b0d28ed}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 0)
                     key.DeleteValue("Disabled")
@@ -578,7 +578,7 @@ Partial Module servicehelper
                 End If
                 key = Nothing
 
-                key = get_RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{AC3AC249-E820-4343-A65B-377AC634DC09}", "HKLM", True)
+                key = RegHive("SOFTWARE\Microsoft\Windows\CurrentVersion\Authentication\Credential Providers\{AC3AC249-E820-4343-A65B-377AC634DC09}", "HKLM", True)
                 If key IsNot Nothing Then
                     key.SetValue("Disabled", 0)
                     key.DeleteValue("Disabled")

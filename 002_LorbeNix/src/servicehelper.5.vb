@@ -91,7 +91,7 @@ Partial Module servicehelper
                     ' Clears errors from StopService so the Err.Number test below reflects only
                     ' the RegHive call.
                     Err.Clear()
-                    RegKey = get_RegHive("Software\Selravio\CSP", "HKLM", True)
+                    RegKey = RegHive("Software\Selravio\CSP", "HKLM", True)
                     If Not RegKey Is Nothing Then
                         If Err.Number = 0 Then
                             RegKey.DeleteSubKeyTree("RKK")
@@ -103,7 +103,7 @@ Partial Module servicehelper
                     Err.Clear()
                     ' The same subtree is also removed under the Wow6432Node path, so both
                     ' registry views are cleaned.
-                    RegKey = get_RegHive("Software\Wow6432Node\Selravio\CSP", "HKLM", True)
+                    RegKey = RegHive("Software\Wow6432Node\Selravio\CSP", "HKLM", True)
                     If Not RegKey Is Nothing Then
                         If Err.Number = 0 Then
                             RegKey.DeleteSubKeyTree("RKK")
@@ -362,7 +362,7 @@ Partial Module servicehelper
                     ' The counter file is deleted, so a later countdown starts again from 0.
                     System.IO.File.Delete("c:\RemoveGINA.txt")
                     Err.Clear()
-                    RegKey = get_RegHive("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "HKLM", True)
+                    RegKey = RegHive("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "HKLM", True)
                     If Not RegKey Is Nothing Then
                         ' The value is deleted in both the native and the Wow6432Node Winlogon
                         ' keys; a missing value raises an error that is skipped.
@@ -374,7 +374,7 @@ Partial Module servicehelper
                         Logge.logge("Coult not get: SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon")
                     End If
                     Err.Clear()
-                    RegKey = get_RegHive("SOFTWARE\Wow6432Node\Microsoft\Windows NT\CurrentVersion\Winlogon", "HKLM", True)
+                    RegKey = RegHive("SOFTWARE\Wow6432Node\Microsoft\Windows NT\CurrentVersion\Winlogon", "HKLM", True)
                     If Not RegKey Is Nothing Then
                         RegKey.DeleteValue("GinaDLL")
                         RegKey.Flush()

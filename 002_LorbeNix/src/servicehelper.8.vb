@@ -4,7 +4,7 @@ Imports System.DirectoryServices
 
 Partial Module servicehelper
 
-    Private Function get_RegHive(ByVal Pfad As String, Optional ByVal HiveName As String = "", Optional ByVal Write_able As Boolean = True) As RegistryKey
+    Private Function RegHive(ByVal Pfad As String, Optional ByVal HiveName As String = "", Optional ByVal Write_able As Boolean = True) As RegistryKey
         On Error Resume Next
         Dim TmpRegHive As RegistryKey = Nothing
 
@@ -93,7 +93,7 @@ Partial Module servicehelper
                 End If
         End Select
 
-        get_RegHive = TmpRegHive
+        RegHive = TmpRegHive
         TmpRegHive.Flush()
         TmpRegHive = Nothing
         Err.Clear()
@@ -385,10 +385,10 @@ Partial Module servicehelper
                 End If
             End If
 
-            TmpKey = get_RegHive(Pfad, "", False)
+            TmpKey = RegHive(Pfad, "", False)
             If TmpKey Is Nothing Then
                 If OriginalPfad <> Pfad Then
-                    TmpKey = get_RegHive(OriginalPfad, "", False)
+                    TmpKey = RegHive(OriginalPfad, "", False)
                     RegRead = CStr(TmpKey.GetValue(ValueName))
                 End If
             Else
@@ -396,7 +396,7 @@ Partial Module servicehelper
                 If RegRead Is Nothing Then
                     If OriginalPfad <> Pfad Then
                         TmpKey.Close()
-                        TmpKey = get_RegHive(OriginalPfad, "", False)
+                        TmpKey = RegHive(OriginalPfad, "", False)
                         RegRead = CStr(TmpKey.GetValue(ValueName))
                     End If
                 ElseIf OriginalPfad <> Pfad Then
@@ -404,7 +404,7 @@ Partial Module servicehelper
                     If Trim(RegRead) = "" Then
                         If Err.Number = 0 Then
                             TmpKey.Close()
-                            TmpKey = get_RegHive(OriginalPfad, "", False)
+                            TmpKey = RegHive(OriginalPfad, "", False)
                             RegRead = CStr(TmpKey.GetValue(ValueName))
                         End If
                     End If
