@@ -44,7 +44,7 @@ End Property
 
 Public Sub AddToStack(ByVal para As String)
     On Error Resume Next
-    Dim Call1 As String = ""
+    Dim Key As String = ""
     ' The lookup runs before the guards, even for empty input. An existing entry with the same key
     ' is removed and the new string appended, so a rewritten key moves to the end of the list.
     Dim Found As String = Me.FindInStack(para)
@@ -52,8 +52,8 @@ Public Sub AddToStack(ByVal para As String)
     If para <> "" Then
         ' An exact repeat of the previous add is skipped entirely, without logging.
         If para <> LastAdd Then
-            Call1 = Split(para, ":")(0)
-            Logge.logge("Putting " & Call1 & " on stack")
+            Key = Split(para, ":")(0)
+            Logge.logge("Putting " & Key & " on stack")
             LastAdd = para
             If InStr(para, ":") > 0 Then
                 If Found = "" Then
@@ -65,7 +65,7 @@ Public Sub AddToStack(ByVal para As String)
             Else
                 ' A string with no colon is a bare key, so it deletes the matching entry instead
                 ' of storing anything.
-                Logge.logge("Removing " & Call1 & " from stack")
+                Logge.logge("Removing " & Key & " from stack")
                 MyList.Remove(Found)
                 LastAdd = ""
             End If
@@ -76,17 +76,17 @@ End Sub
 
 Public Sub RemoveFromStack(ByVal para As String)
     On Error Resume Next
-    Dim Call1 As String = ""
+    Dim Key As String = ""
 
     If para <> "" Then
         ' LastAdd is cleared before the lookup. This means a later add of the same string is not
         ' skipped as a repeat.
         LastAdd = ""
-        Call1 = Split(para, ":")(0)
+        Key = Split(para, ":")(0)
         Dim Found As String = Me.FindInStack(para)
 
         If Found <> "" Then
-            Logge.logge("Removing " & Call1 & " from stack")
+            Logge.logge("Removing " & Key & " from stack")
             MyList.Remove(Found)
         End If
     End If
@@ -116,8 +116,8 @@ End Property
 
 Private Function FindInStack(ByVal para As String) As String
     On Error Resume Next
-    Dim Call1 As String = ""
-    Dim Call2 As String = ""
+    Dim SearchKey As String = ""
+    Dim EntryKey As String = ""
     Dim cnt As Integer = 0
 
     If MyList.Count > 0 Then
@@ -127,23 +127,22 @@ Private Function FindInStack(ByVal para As String) As String
             FindInStack = LastAdd
         Else
             If InStr(para, ":") > 0 Then
-                Call1 = Split(Trim(LCase(para)), ":")(0)
+                SearchKey = Split(Trim(LCase(para)), ":")(0)
             Else
-                Call1 = Trim(LCase(para))
+                SearchKey = Trim(LCase(para))
             End If
 
-            If Call1 <> "" Then
+            If SearchKey <> "" Then
                 If MyList.Count > 0 Then
                     For cnt = 0 To MyList.Count - 1
-                        Call2 = ""
-                        Call2 = MyList(cnt)
-                        If InStr(Call2, ":") > 0 Then
-                            Call2 = Split(Trim(LCase(Call2)), ":")(0)
+                        EntryKey = MyList(cnt)
+                        If InStr(EntryKey, ":") > 0 Then
+                            EntryKey = Split(Trim(LCase(EntryKey)), ":")(0)
                         Else
-                            Call2 = Trim(LCase(Call2))
+                            EntryKey = Trim(LCase(EntryKey))
                         End If
-                        If Call2 <> "" Then
-                            If Call2 = Call1 Then
+                        If EntryKey <> "" Then
+                            If EntryKey = SearchKey Then
                                 FindInStack = MyList(cnt)
                                 Exit For
                             End If
@@ -162,24 +161,24 @@ End Function
 
 Private Function GetFromStack(ByVal para As String) As String
     On Error Resume Next
-    Dim Call0 As String = ""
+    Dim Key As String = ""
     If para <> "" And MyList.Count > 0 Then
         If Split(LastAdd, ":")(0) = Split(para, ":")(0) Then
             If InStr(LastAdd, ":") > 0 Then
-                Call0 = Split(LastAdd, ":")(0)
+                Key = Split(LastAdd, ":")(0)
                 ' The value is everything after the first colon, so "k:a:b" yields "a:b".
-                GetFromStack = servicehelper.Right(LastAdd, Len(LastAdd) - Len(Call0) - 1)
+                GetFromStack = servicehelper.Right(LastAdd, Len(LastAdd) - Len(Key) - 1)
             Else
                 GetFromStack = LastAdd
             End If
         Else
-            Dim Viss As String = FindInStack(para)
-            If Viss <> "" Then
-                If InStr(Viss, ":") > 0 Then
-                    Call0 = Split(Viss, ":")(0)
-                    GetFromStack = servicehelper.Right(Viss, Len(Viss) - Len(Call0) - 1)
+            Dim Found As String = FindInStack(para)
+            If Found <> "" Then
+                If InStr(Found, ":") > 0 Then
+                    Key = Split(Found, ":")(0)
+                    GetFromStack = servicehelper.Right(Found, Len(Found) - Len(Key) - 1)
                 Else
-                    GetFromStack = Viss
+                    GetFromStack = Found
                 End If
             Else
                 ' A key with no entry returns a run of spaces rather than an empty string, and
@@ -208,31 +207,31 @@ Public Class LogOffClass
 
     Public Sub run()
         On Error Resume Next
-        Dim v As Integer = -1
-        Dim i As Integer = 1
+        Dim SessionID As Integer = -1
+        Dim ActionCode As Integer = 1
         ' If an element is missing or not numeric, the error is skipped and the defaults stay. A
         ' failed session id leaves -1, so run does nothing. A failed code leaves 1, which means
         ' disconnect.
-        v = CInt(ParaCache(0))
-        i = CInt(ParaCache(1))
+        SessionID = CInt(ParaCache(0))
+        ActionCode = CInt(ParaCache(1))
 
-        If v > -1 Then
-            If i > 0 Then
+        If SessionID > -1 Then
+            If ActionCode > 0 Then
                 ' Codes 1 to 4 choose disconnect, log off, reboot or shutdown, after a one-second
                 ' pause. Codes 2 to 4 first end the applications in the session.
-                If i < 5 Then
+                If ActionCode < 5 Then
                     Thread.Sleep(1000)
-                    Select Case i
+                    Select Case ActionCode
                         Case 1
-                            Selravio.Library.WtsApi.DisconnectSession(v, False)
+                            Selravio.Library.WtsApi.DisconnectSession(SessionID, False)
                         Case 2
-                            Selravio.Library.SelravioFunctions.KillAppsFromSession(v)
-                            Selravio.Library.WtsApi.LogoffSession(v, False)
+                            Selravio.Library.SelravioFunctions.KillAppsFromSession(SessionID)
+                            Selravio.Library.WtsApi.LogoffSession(SessionID, False)
                         Case 3
-                            Selravio.Library.SelravioFunctions.KillAppsFromSession(v)
+                            Selravio.Library.SelravioFunctions.KillAppsFromSession(SessionID)
                             Selravio.Library.UserApi.ExitWindows(Selravio.Library.UserApi.ExitOptions.reboot)
                         Case 4
-                            Selravio.Library.SelravioFunctions.KillAppsFromSession(v)
+                            Selravio.Library.SelravioFunctions.KillAppsFromSession(SessionID)
                             Selravio.Library.UserApi.ExitWindows(Selravio.Library.UserApi.ExitOptions.shutdown)
 
                     End Select
@@ -241,9 +240,9 @@ Public Class LogOffClass
             End If
             ' This check runs for any session id of 0 or more, even when the action code was
             ' outside 1 to 4.
-            If OOPCache.ActionSub(v) = "true" Then
-                OOPCache.StopActionSub(v) = "true"
-                OOPCache.ActionSub(v) = ""
+            If OOPCache.ActionSub(SessionID) = "true" Then
+                OOPCache.StopActionSub(SessionID) = "true"
+                OOPCache.ActionSub(SessionID) = ""
             End If
 
         End If

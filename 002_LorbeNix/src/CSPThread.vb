@@ -26,7 +26,7 @@ Public Class CSPThread
     End Sub
 
     ''' <summary>
-    ''' The values match the numbers in Remove_Action and the raw Case 1 to 5 in ActionSub.
+    ''' The values match the numbers in Remove_Action.
     ''' </summary>
     Private Enum Action
         DoNothing = 0
@@ -40,7 +40,6 @@ Public Class CSPThread
     Public Sub Run()
         On Error Resume Next
         Dim RCount As Integer = 0
-        Dim i As Long = 0
         Dim ATRok As Boolean = False
         Dim MyATR As String = ""
         Dim MyATRlisted As String = ""
@@ -97,7 +96,7 @@ Public Class CSPThread
                 Err.Clear()
                 ' A Remove_Action of DoNothing (0) turns monitoring off. It is read again on every
                 ' pass below, so a changed setting takes effect within about a second.
-                If CInt(RemoveAction) > 0 And DoMonitor = True And servicehelper.ShutDownWorkerThreads = False Then
+                If RemoveAction > Action.DoNothing And DoMonitor = True And servicehelper.ShutDownWorkerThreads = False Then
                     If servicehelper.ShutDownWorkerThreads = False Then
                         Err.Clear()
                         ActiveSessions = SelravioFunctions.ActiveSessions
@@ -113,7 +112,7 @@ Public Class CSPThread
                             Err.Clear()
                             ' This runs only when a user is connected and the pipe does not answer
                             ' "true" for CardLogon.
-                            If ConnectedUser > 0 And LCase(Not PipeClient.Main("get:CardLogon") = "true") Then
+                            If ConnectedUser > 0 And Not PipeClient.Main("get:CardLogon") = "true" Then
                                 Call logge("ConnectedUser: " & ConnectedUser)
                                 Users = SelravioFunctions.LoggedOnUsers(True)
                                 Err.Clear()
@@ -209,7 +208,6 @@ Public Class CSPThread
 
     Private Sub DoActionConsole(Optional ByVal ForceAction As Action = Action.DoNothing)
         On Error Resume Next
-        Dim ConnectionState As String = ""
         ' The lost-reader flag is taken and cleared before the lock check. So it is used up even
         ' when this call is skipped.
         Dim MyReaderLost As Boolean = ReaderLost
@@ -222,7 +220,7 @@ Public Class CSPThread
             RemoveAction = servicehelper.Remove_Action
             ' DoNothing (0) keeps the configured Remove_Action, while any other value overrides
             ' it.
-            If CInt(ForceAction) > 0 Then RemoveAction = ForceAction
+            If ForceAction > Action.DoNothing Then RemoveAction = ForceAction
             ' Lock and log off need an active session with a connected user. Values above 2 (power
             ' off, shut down, reboot) go to the ElseIf with no session check.
             If (RemoveAction = Action.LockScreen Or RemoveAction = Action.LogOff) And SelravioFunctions.ActiveSessions > 0 And SelravioFunctions.ConnectedUser(True) > 0 And servicehelper.ShutDownWorkerThreads = False Then
@@ -253,7 +251,7 @@ Public Class CSPThread
                         End If
                     End If
                 End If
-            ElseIf CInt(RemoveAction) > 2 And servicehelper.ShutDownWorkerThreads = False Then
+            ElseIf RemoveAction > Action.LogOff And servicehelper.ShutDownWorkerThreads = False Then
                 Call logge("DoActionConsole action: " & RemoveAction)
                 Call ActionSub(WtsApi.WTSGetActiveConsoleSessionId, RemoveAction, MyReaderLost)
             End If
@@ -278,7 +276,7 @@ Public Class CSPThread
             Dim ws As WtsApi.WtsSession = WtsApi.GetSession(aSession_ID)
             Call logge("Entering ActionSub (" & RAction & ") for Session: " & aSession_ID)
             Select Case RAction
-                Case 1
+                Case Action.LockScreen
                     If AskCard2bePutBack(aSession_ID, german.TranslateIt("Locking Screen"), ReaderLost) Then
                         If ws.ConnectionState = WtsApi.WTS_CONNECTSTATE_CLASS.WTSActive Or ws.ConnectionState = WtsApi.WTS_CONNECTSTATE_CLASS.WTSConnected Then
                             Call servicehelper.WriteEventLog("LockScreen: " & ws.UserDomain & "\" & ws.UserName & " in Session: " & aSession_ID, "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
@@ -294,7 +292,7 @@ Public Class CSPThread
                     Else
                         Call logge("AskCard2bePutBack is false, not locking")
                     End If
-                Case 2
+                Case Action.LogOff
                     If AskCard2bePutBack(aSession_ID, german.TranslateIt("Logging Off"), ReaderLost) Then
                         UserPath = ws.UserName
                         If UserPath <> "" Then
@@ -314,7 +312,7 @@ Public Class CSPThread
                     Else
                         Call logge("AskCard2bePutBack is false, not LOGGING OFF")
                     End If
-                Case 3
+                Case Action.PowerOff
                     If AskCard2bePutBack(aSession_ID, german.TranslateIt("Powering Off"), ReaderLost) Then
                         Call servicehelper.WriteEventLog("PowerOff", "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
                         Call SelravioFunctions.KillAppsFromSession(ws.SessionId)
@@ -324,7 +322,7 @@ Public Class CSPThread
                     Else
                         Call logge("AskCard2bePutBack is false, not POWERING OFF")
                     End If
-                Case 4
+                Case Action.ShutDown
                     If AskCard2bePutBack(aSession_ID, german.TranslateIt("Shutting Down"), ReaderLost) Then
                         Call servicehelper.WriteEventLog("ShutDown", "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
                         Call SelravioFunctions.KillAppsFromSession(ws.SessionId)
@@ -332,7 +330,7 @@ Public Class CSPThread
                     Else
                         Call logge("AskCard2bePutBack is false, not SHUTTING DOWN")
                     End If
-                Case 5
+                Case Action.Reboot
                     If AskCard2bePutBack(aSession_ID, german.TranslateIt("Rebooting"), ReaderLost) Then
                         Call servicehelper.WriteEventLog("Reboot", "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
                         Call SelravioFunctions.KillAppsFromSession(ws.SessionId)
@@ -361,16 +359,10 @@ Public Class CSPThread
         Dim i As Integer = 0
         Dim LogOffTimeOut As Integer = servicehelper.LogOffTimeOut
         Dim MyServiceClientProcess As Integer = 0
-        Dim MyServiceClientProcessHandle As Process = Nothing
         Dim MyActionSession As WtsApi.WtsSession = WtsApi.GetSession(SessionID)
-        Dim CurrentMarker As String = ""
-        Dim LooperMarker As String = ""
-        Dim wscUser As String = ""
         Dim Factor As Integer = 2 'how often will it check in one second? here: * 0.5 second
         Dim Looper As Integer = 1 'how much seconds in total, will be corrected below
         Dim MaxLoop As Integer = 1 'what is the longest time it is allowed to run
-        Dim ExtraLoops As Integer = 1
-        Dim aCFGvalue As String = ""
         Dim RunningSeconds As Long = 0
         Dim RunningSecondsUser As Long = 0
         Dim RunningFoundUser As Boolean = False
@@ -385,7 +377,6 @@ Public Class CSPThread
             Call logge("CardReader was lost or forced action, do action right away")
         Else
             OOPCache.ExitLooper = False
-            wscUser = MyActionSession.UserName
             Call PipeClient.Main("add:StopForm:false")
             ActionString = german.TranslateIt(Trim(ActionString))
             If ActionString = "" Then

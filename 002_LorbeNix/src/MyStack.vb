@@ -8,9 +8,8 @@ Public Class MyStack
 
     Public Function info() As Integer
         On Error Resume Next
-        Dim l As Integer = 1
         Err.Clear()
-        Return l
+        Return 1
     End Function
 
     ''' <summary>
@@ -26,7 +25,7 @@ Public Class MyStack
                     IDStr = Replace(IDStr, ":", "<<<<@@@@@@|||||@@@@@@>>>>")
                 End If
 
-                Call AddToStack((IDStr & ":" & value))
+                Call AddToStack(IDStr & ":" & value)
             End If
         End Set
     End Property
@@ -101,7 +100,7 @@ Public Class MyStack
 
     Private Function FindInStack(ByVal para As String) As String
         On Error Resume Next
-        Dim MyHasToCOmeIDString As String = ""
+        Dim SearchKey As String = ""
         Dim ActString As String = ""
         Dim i As Integer = 0
         Dim StoreString As String = ""
@@ -114,15 +113,14 @@ Public Class MyStack
                 ReturnString = LastAdd
             Else
                 If InStr(para, ":") > 0 Then
-                    MyHasToCOmeIDString = Split(Trim(LCase(para)), ":")(0)
+                    SearchKey = Split(Trim(LCase(para)), ":")(0)
                 Else
-                    MyHasToCOmeIDString = Trim(LCase(para))
+                    SearchKey = Trim(LCase(para))
                 End If
 
-                If MyHasToCOmeIDString <> "" Then
+                If SearchKey <> "" Then
                     If MyList.Count > 0 Then
                         For i = 0 To MyList.Count - 1
-                            StoreString = ""
                             StoreString = MyList(i)
 
                             If InStr(StoreString, ":") > 0 Then
@@ -132,7 +130,7 @@ Public Class MyStack
                             End If
 
                             If ActString <> "" Then
-                                If ActString = MyHasToCOmeIDString Then
+                                If ActString = SearchKey Then
                                     ReturnString = MyList(i)
                                     Exit For
                                 End If
@@ -151,16 +149,16 @@ Public Class MyStack
 
     Private Function GetFromStack(ByVal para As String) As String
         On Error Resume Next
-        Dim ReturnString As String = ""
+        Dim Key As String = ""
         Dim MyItem As String
 
         If Not para = "" And MyList.Count > 0 Then
             If Split(LastAdd, ":")(0) = Split(para, ":")(0) Then
                 If InStr(LastAdd, ":") > 0 Then
-                    ReturnString = Split(LastAdd, ":")(0)
+                    Key = Split(LastAdd, ":")(0)
                     ' The value is everything after the first colon. For example, "a:b:c" has
                     ' length 5 and key length 1, so Right takes 3 characters: "b:c".
-                    MyItem = LorbeNix.servicehelper.Right(LastAdd, (Len(LastAdd) - Len(ReturnString) - 1))
+                    MyItem = LorbeNix.servicehelper.Right(LastAdd, (Len(LastAdd) - Len(Key) - 1))
                 Else
                     MyItem = LastAdd
                 End If
@@ -169,8 +167,8 @@ Public Class MyStack
 
                 If TempItem <> "" Then
                     If InStr(TempItem, ":") > 0 Then
-                        ReturnString = Split(TempItem, ":")(0)
-                        MyItem = LorbeNix.servicehelper.Right(TempItem, (Len(TempItem) - Len(ReturnString) - 1))
+                        Key = Split(TempItem, ":")(0)
+                        MyItem = LorbeNix.servicehelper.Right(TempItem, (Len(TempItem) - Len(Key) - 1))
                     Else
                         MyItem = TempItem
                     End If

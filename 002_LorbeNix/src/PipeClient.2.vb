@@ -20,16 +20,11 @@ Class PipeClient
     Public Shared Sub StartProc(ByVal Commandline As String, ByVal Workingdir As String, Optional ByVal SessionID As Integer = -1, Optional ByVal DisplayWindow As Boolean = True, Optional ByVal alternativePipe As String = "")
 
         On Error Resume Next
-        Dim sendstring As String
-
-        sendstring = ""
-
         If Commandline <> "" And Workingdir <> "" And SessionID > -1 Then
             Logge.logge("StartProc: " + Commandline)
             ' Fields are separated by Chr(0), and DisplayWindow is sent in lower case as "true" or
             ' "false".
-            sendstring = "start:" & Trim(Commandline) & "" & Chr(0) & "" & Trim(Workingdir) & "" & Chr(0) & "" & Trim(SessionID) & "" & Chr(0) & "" & LCase(Trim(DisplayWindow))
-            Main(sendstring)
+            Main("start:" & Trim(Commandline) & Chr(0) & Trim(Workingdir) & Chr(0) & Trim(SessionID) & Chr(0) & LCase(Trim(DisplayWindow)))
         End If
         Err.Clear()
 
@@ -37,16 +32,11 @@ Class PipeClient
     Public Shared Sub LogOff(ByVal SessionID As Integer, ByVal ActionID As Integer)
 
         On Error Resume Next
-        Dim sendstring As String
-
-        sendstring = ""
-
         If SessionID > -1 Then
             Logge.logge("Pipe LogOff:")
             ' The message is "logoff:" followed by the session and action IDs, separated by
             ' Chr(0).
-            sendstring = "logoff:" & Trim(SessionID) & "" & Chr(0) & "" & Trim(ActionID)
-            Main(sendstring)
+            Main("logoff:" & Trim(SessionID) & Chr(0) & Trim(ActionID))
         End If
         Err.Clear()
 

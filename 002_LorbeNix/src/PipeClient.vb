@@ -12,26 +12,22 @@ Class PipeClient
 	''' </summary>
 	Public Shared Sub StartProc(Commandline As String, Workingdir As String, Optional SessionID As Integer = -1, Optional DisplayWindow As Boolean = True, Optional alternativePipe As String = "")
 		On Error Resume Next
-		Dim LastPipeResponse As String = ""
 		If Commandline <> "" And Workingdir <> "" And SessionID > -1 Then
 			Logge.logge("StartProc: " & Commandline)
 			' The fields are joined with null characters. For example, " cmd.exe ", "C:\", 2 and
 			' True give "start:cmd.exe", NUL, "C:\", NUL, "2", NUL, "true", because LCase turns
 			' the Boolean's "True" into "true".
-			LastPipeResponse = "start:" & Trim(Commandline) & vbNullChar & Trim(Workingdir) & vbNullChar & Trim(SessionID) & vbNullChar & LCase(Trim(DisplayWindow))
-			Main(LastPipeResponse)
+			Main("start:" & Trim(Commandline) & vbNullChar & Trim(Workingdir) & vbNullChar & Trim(SessionID) & vbNullChar & LCase(Trim(DisplayWindow)))
 		End If
 		Err.Clear()
 	End Sub
 
 	Public Shared Sub LogOff(SessionID As Integer, ActionID As Integer)
 		On Error Resume Next
-		Dim LastPipeResponse As String = ""
 		If SessionID > -1 Then
 			Logge.logge("Pipe LogOff:")
 			' For example, session 3 and action 1 give "logoff:3", NUL, "1".
-			LastPipeResponse = "logoff:" & Trim(SessionID) & vbNullChar & Trim(ActionID)
-			Main(LastPipeResponse)
+			Main("logoff:" & Trim(SessionID) & vbNullChar & Trim(ActionID))
 		End If
 		Err.Clear()
 	End Sub
@@ -52,17 +48,17 @@ Class PipeClient
 			' IsConnected test, which logs the failure.
 			pipeStream.Connect(999)
 			If pipeStream.IsConnected Then
-				Dim ss As New StreamWriter(pipeStream)
-				ss.AutoFlush = True
+				Dim ssw As New StreamWriter(pipeStream)
+				ssw.AutoFlush = True
 				' Line breaks are swapped for a marker so that WriteLine sends the message as a
 				' single line.
 				If InStr(SendString, vbCrLf) > 0 Then
 					SendString = Replace(SendString, vbCrLf, "{{{vbcrlf}}}")
 				End If
-				ss.WriteLine(SendString)
-				ss = Nothing
-				Dim ss2 = New StreamReader(pipeStream)
-				result = ss2.ReadLine()
+				ssw.WriteLine(SendString)
+				ssw = Nothing
+				Dim ssr = New StreamReader(pipeStream)
+				result = ssr.ReadLine()
 				If InStr(result, "{{{vbcrlf}}}") > 0 Then
 					result = Replace(result, "{{{vbcrlf}}}", vbCrLf)
 				End If
@@ -77,7 +73,7 @@ Class PipeClient
 				End If
 				Logge.logge("Pipe Client Received: " & result)
 				Main = result
-				ss2 = Nothing
+				ssr = Nothing
 			Else
 				Logge.logge("Pipe Could not be connected")
 			End If
