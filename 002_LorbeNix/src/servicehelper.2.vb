@@ -36,14 +36,14 @@ Partial Module servicehelper
     ''' </summary>
     Public Function RegWrite(Pfad As String, value As String, Optional LocationHive As BitHives = BitHives.Bit32, Optional disableAutoDetect As Boolean = False) As Boolean
         On Error Resume Next
-        Dim subkey As String = "", lastkey As String = "", registry2 As RegistryKey = Nothing
-        Dim aw As Integer = SelravioFunctions.getWindowsRunningMode()
+        Dim ValueName As String = "", SubPart As String = "", TmpKey As RegistryKey = Nothing
+        Dim WindowsMode As Integer = SelravioFunctions.getWindowsRunningMode()
         Dim Pfad2 As String = ""
 
-        ' A trailing backslash leaves subkey empty, so SetValue targets the key's default value.
+        ' A trailing backslash leaves ValueName empty, so SetValue targets the key's default value.
         If Right(Pfad, 1) <> "\" Then
-            subkey = Split(Pfad, "\")(UBound(Split(Pfad, "\")))
-            If subkey <> "" Then Pfad = Left(Pfad, Len(Pfad) - Len(subkey) - 1)
+            ValueName = Split(Pfad, "\")(UBound(Split(Pfad, "\")))
+            If ValueName <> "" Then Pfad = Left(Pfad, Len(Pfad) - Len(ValueName) - 1)
         End If
 
         If disableAutoDetect = False Then
@@ -52,8 +52,8 @@ Partial Module servicehelper
             ' 64-bit systems. Mid(Pfad, 6, 20) is the 20 characters after "HKLM\", which here are
             ' "Software\Wow6432Node".
             If Left(LCase(Pfad), Len("HKLM\Software\Wow6432Node\Selravio\")) = LCase("HKLM\Software\Wow6432Node\Selravio\") Then
-                lastkey = Mid(Pfad, 6, 20)
-                If lastkey <> "" Then Pfad = Replace(Pfad, lastkey, "Software")
+                SubPart = Mid(Pfad, 6, 20)
+                If SubPart <> "" Then Pfad = Replace(Pfad, SubPart, "Software")
                 LocationHive = BitHives.Bit32
             End If
             ' Keys under the vendor's own Software branch always use the 32-bit view unless
@@ -63,47 +63,47 @@ Partial Module servicehelper
             End If
             ' getWindowsRunningMode is compared only with 64 and 32; any other value skips both
             ' rewrites.
-            If LocationHive = BitHives.Bit32 And aw = 64 Then
+            If LocationHive = BitHives.Bit32 And WindowsMode = 64 Then
 
                 If Left(LCase(Pfad), Len("HKLM\Software\")) = LCase("HKLM\Software\") And InStr(LCase(Pfad), LCase("\Wow6432Node\")) = 0 Then
                     ' Mid(Pfad, 6, 8) takes "Software" in the caller's own casing; Replace is
                     ' case-sensitive and replaces every occurrence of that text in the path.
-                    lastkey = Mid(Pfad, 6, 8)
-                    If lastkey <> "" Then Pfad = Replace(Pfad, lastkey, "Software\Wow6432Node")
+                    SubPart = Mid(Pfad, 6, 8)
+                    If SubPart <> "" Then Pfad = Replace(Pfad, SubPart, "Software\Wow6432Node")
                 End If
             End If
             ' On 32-bit Windows a 64-bit request has the Wow6432Node segment stripped, giving the
             ' plain Software path.
-            If LocationHive = BitHives.bit64 And aw = 32 Then
+            If LocationHive = BitHives.bit64 And WindowsMode = 32 Then
                 If Left(LCase(Pfad), Len("HKLM\Software\Wow6432Node\")) = LCase("HKLM\Software\Wow6432Node\") Then
-                    lastkey = Mid(Pfad, 6, 20)
-                    If lastkey <> "" Then Pfad = Replace(Pfad, lastkey, "Software")
+                    SubPart = Mid(Pfad, 6, 20)
+                    If SubPart <> "" Then Pfad = Replace(Pfad, SubPart, "Software")
                 End If
             End If
         End If
         Pfad2 = Pfad
         ' The key is requested writable; a Nothing result means no value is written and the
         ' function returns False.
-        registry2 = RegHive(Pfad, "", True)
+        TmpKey = RegHive(Pfad, "", True)
 
-        If registry2 Is Nothing Then
+        If TmpKey Is Nothing Then
             If Pfad2 <> Pfad Then
-                registry2 = RegHive(Pfad2, "", True)
-                If registry2 Is Nothing Then
+                TmpKey = RegHive(Pfad2, "", True)
+                If TmpKey Is Nothing Then
                 Else
-                    registry2.SetValue(subkey, value, RegistryValueKind.String)
-                    registry2.Flush()
+                    TmpKey.SetValue(ValueName, value, RegistryValueKind.String)
+                    TmpKey.Flush()
                     RegWrite = True
                 End If
             End If
         Else
-            registry2.SetValue(subkey, value, RegistryValueKind.String)
-            registry2.Flush()
+            TmpKey.SetValue(ValueName, value, RegistryValueKind.String)
+            TmpKey.Flush()
             RegWrite = True
         End If
-        registry2.Flush()
-        registry2.Close()
-        registry2 = Nothing
+        TmpKey.Flush()
+        TmpKey.Close()
+        TmpKey = Nothing
         Err.Clear()
     End Function
 
@@ -113,59 +113,59 @@ Partial Module servicehelper
     ''' </summary>
     Public Function RegWrite(Pfad As String, value As Integer, Optional LocationHive As BitHives = BitHives.Bit32, Optional disableAutoDetect As Boolean = False) As Boolean
         On Error Resume Next
-        Dim subkey As String = "", lastkey As String = "", registry2 As RegistryKey = Nothing
-        Dim aw As Integer = SelravioFunctions.getWindowsRunningMode()
+        Dim ValueName As String = "", SubPart As String = "", TmpKey As RegistryKey = Nothing
+        Dim WindowsMode As Integer = SelravioFunctions.getWindowsRunningMode()
         Dim Pfad2 As String = ""
 
         If Right(Pfad, 1) <> "\" Then
-            subkey = Split(Pfad, "\")(UBound(Split(Pfad, "\")))
-            If subkey <> "" Then Pfad = Left(Pfad, Len(Pfad) - Len(subkey) - 1)
+            ValueName = Split(Pfad, "\")(UBound(Split(Pfad, "\")))
+            If ValueName <> "" Then Pfad = Left(Pfad, Len(Pfad) - Len(ValueName) - 1)
         End If
 
         If disableAutoDetect = False Then
             If Left(LCase(Pfad), Len("HKLM\Software\Wow6432Node\Selravio\")) = LCase("HKLM\Software\Wow6432Node\Selravio\") Then
-                lastkey = Mid(Pfad, 6, 20)
-                If lastkey <> "" Then Pfad = Replace(Pfad, lastkey, "Software")
+                SubPart = Mid(Pfad, 6, 20)
+                If SubPart <> "" Then Pfad = Replace(Pfad, SubPart, "Software")
                 LocationHive = BitHives.Bit32
             End If
             If Left(LCase(Pfad), Len("HKLM\Software\Selravio\")) = LCase("HKLM\Software\Selravio\") Then
                 LocationHive = BitHives.Bit32
             End If
-            If LocationHive = BitHives.Bit32 And aw = 64 Then
+            If LocationHive = BitHives.Bit32 And WindowsMode = 64 Then
 
                 If Left(LCase(Pfad), Len("HKLM\Software\")) = LCase("HKLM\Software\") And InStr(LCase(Pfad), LCase("\Wow6432Node\")) = 0 Then
-                    lastkey = Mid(Pfad, 6, 8)
-                    If lastkey <> "" Then Pfad = Replace(Pfad, lastkey, "Software\Wow6432Node")
+                    SubPart = Mid(Pfad, 6, 8)
+                    If SubPart <> "" Then Pfad = Replace(Pfad, SubPart, "Software\Wow6432Node")
                 End If
             End If
-            If LocationHive = BitHives.bit64 And aw = 32 Then
+            If LocationHive = BitHives.bit64 And WindowsMode = 32 Then
                 If Left(LCase(Pfad), Len("HKLM\Software\Wow6432Node\")) = LCase("HKLM\Software\Wow6432Node\") Then
-                    lastkey = Mid(Pfad, 6, 20)
-                    If lastkey <> "" Then Pfad = Replace(Pfad, lastkey, "Software")
+                    SubPart = Mid(Pfad, 6, 20)
+                    If SubPart <> "" Then Pfad = Replace(Pfad, SubPart, "Software")
                 End If
             End If
         End If
         Pfad2 = Pfad
-        registry2 = RegHive(Pfad, "", True)
+        TmpKey = RegHive(Pfad, "", True)
 
-        If registry2 Is Nothing Then
+        If TmpKey Is Nothing Then
             If Pfad2 <> Pfad Then
-                registry2 = RegHive(Pfad2, "", True)
-                If registry2 Is Nothing Then
+                TmpKey = RegHive(Pfad2, "", True)
+                If TmpKey Is Nothing Then
                 Else
-                    registry2.SetValue(subkey, CStr(value), RegistryValueKind.DWord)
-                    registry2.Flush()
+                    TmpKey.SetValue(ValueName, CStr(value), RegistryValueKind.DWord)
+                    TmpKey.Flush()
                     RegWrite = True
                 End If
             End If
         Else
-            registry2.SetValue(subkey, CLng(value), RegistryValueKind.DWord)
-            registry2.Flush()
+            TmpKey.SetValue(ValueName, CLng(value), RegistryValueKind.DWord)
+            TmpKey.Flush()
             RegWrite = True
         End If
-        registry2.Flush()
-        registry2.Close()
-        registry2 = Nothing
+        TmpKey.Flush()
+        TmpKey.Close()
+        TmpKey = Nothing
         Err.Clear()
     End Function
 

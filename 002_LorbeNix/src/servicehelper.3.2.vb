@@ -446,12 +446,12 @@ Partial Module servicehelper
 
     Public Sub InstallCadStop()
         On Error Resume Next
-        Dim ts As New CADStop
+        Dim cad As New CADStop
 
-        ts.InstallFiles()
-        ts.KillInterceptor()
+        cad.InstallFiles()
+        cad.KillInterceptor()
 
-        ts = Nothing
+        cad = Nothing
         Err.Clear()
     End Sub
 
@@ -461,7 +461,6 @@ Partial Module servicehelper
 
         ' foundos32 and foundos64 are both made non-empty if either one is, before anything is
         ' compared.
-        Dim myos As Integer = getWindowsRunningMode()
         Dim foundos32 As String = SystemDir(32)
         Dim foundos64 As String = SystemDir(64)
         Dim sourcedir As String = SelravioPath

@@ -50,29 +50,29 @@ Partial Module servicehelper
 
 
                     Err.Clear()
-                    Dim tmp As String = ""
+                    Dim fileName As String = ""
 
                     ' A wildcard Dir starts an enumeration that the parameterless Dir() calls
                     ' below continue. The loop stops after 100 matches, so with 150 matching files
                     ' the last 50 remain until a later call.
-                    tmp = Dir(sysdir & "alocsp.*.plog.txt")
-                    If tmp <> "" And Err.Number = 0 Then
+                    fileName = Dir(sysdir & "alocsp.*.plog.txt")
+                    If fileName <> "" And Err.Number = 0 Then
                         Dim cou As Long = 1
                         While cou <= 100
                             Err.Clear()
                             ' Each match is re-checked in lower case, so only names that really
                             ' end in ".plog.txt" are deleted, whatever the wildcard returned.
-                            If Right(LCase(tmp), 9) = ".plog.txt" Then
-                                Kill(sysdir & tmp)
+                            If Right(LCase(fileName), 9) = ".plog.txt" Then
+                                Kill(sysdir & fileName)
                             End If
                             Err.Clear()
                             ' A failing Dir() or an empty result ends the scan; a Kill error was
                             ' already cleared above, so a failed delete does not stop the loop.
-                            tmp = Dir()
+                            fileName = Dir()
                             If Err.Number <> 0 Then
                                 Exit While
                             Else
-                                If tmp = "" Then Exit While
+                                If fileName = "" Then Exit While
                             End If
                             cou = cou + 1
                         End While
@@ -84,21 +84,21 @@ Partial Module servicehelper
                     ' "C:\Windows\System32\" becomes "c:\windows\SysWOW64\". If the path holds no
                     ' "system32", the same folder is scanned a second time.
                     sysdir = Replace(LCase(sysdir), "system32", "SysWOW64")
-                    tmp = Dir(sysdir & "alocsp.*.plog.txt")
-                    If tmp <> "" And Err.Number = 0 Then
+                    fileName = Dir(sysdir & "alocsp.*.plog.txt")
+                    If fileName <> "" And Err.Number = 0 Then
                         Dim cou As Long = 1
                         While cou <= 100
                             Err.Clear()
-                            If Right(LCase(tmp), 9) = ".plog.txt" Then
-                                Kill(sysdir & tmp)
+                            If Right(LCase(fileName), 9) = ".plog.txt" Then
+                                Kill(sysdir & fileName)
                             End If
 
                             Err.Clear()
-                            tmp = Dir()
+                            fileName = Dir()
                             If Err.Number <> 0 Then
                                 Exit While
                             Else
-                                If tmp = "" Then Exit While
+                                If fileName = "" Then Exit While
                             End If
                             cou = cou + 1
                         End While
@@ -352,11 +352,11 @@ Partial Module servicehelper
     ''' </summary>
     Public Sub DisableUserNameField(Optional ForceOn As Integer = 0)
         On Error Resume Next
-        ' DisableUserName True together with optiona False marks the value for removal at the end;
-        ' optiona True keeps a freshly written "true" from being removed.
+        ' DisableUserName True together with alreadyDisabled False marks the value for removal at the end;
+        ' alreadyDisabled True keeps a freshly written "true" from being removed.
         Dim DisableUserName As Boolean = False
         Dim key As Microsoft.Win32.RegistryKey = Nothing
-        Dim optiona As Boolean = False
+        Dim alreadyDisabled As Boolean = False
         Err.Clear()
         ' Creates the vendor key and its CSP subkey under Software first, so the writes and
         ' deletes below have a key to work on.
@@ -394,7 +394,7 @@ Partial Module servicehelper
                 ' block then clears the mark and writes "true", so the value ends as "true".
                 If inihandler.ReadValue("Generic", "DisableUserName", "0", SelravioPath & "UserPass.ini", 1024) = "1" Then
                     DisableUserName = False
-                    optiona = True
+                    alreadyDisabled = True
                     RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "true", BitHives.Bit32, False)
                     RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "true", BitHives.bit64, True)
                 End If
@@ -402,7 +402,7 @@ Partial Module servicehelper
                 ' are "1" the value is removed.
                 If inihandler.ReadValue("Generic", "EnableUserName", "0", SelravioPath & "UserPass.ini", 1024) = "1" Then
                     DisableUserName = True
-                    optiona = False
+                    alreadyDisabled = False
                     RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.Bit32, False)
                     RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.bit64, True)
                 End If
@@ -415,19 +415,19 @@ Partial Module servicehelper
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "true", BitHives.Bit32, False)
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "true", BitHives.bit64, True)
             DisableUserName = False
-            optiona = True
+            alreadyDisabled = True
         End If
 
         If ForceOn = 2 Then
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.Bit32, False)
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.bit64, True)
             DisableUserName = True
-            optiona = False
+            alreadyDisabled = False
         End If
         ' The value is blanked in both views before the deletes, so it no longer holds "true" even
         ' if a delete fails. If a key cannot be opened, the Flush and Close calls on it fail
         ' silently under Resume Next.
-        If DisableUserName = True And optiona = False Then
+        If DisableUserName = True And alreadyDisabled = False Then
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.Bit32, False)
             RegWrite("HKLM\SOFTWARE\Selravio\CSP\DisableUserName", "", BitHives.bit64, True)
             Err.Clear()
@@ -481,7 +481,6 @@ Partial Module servicehelper
     ''' </summary>
     Public Sub InstallCredentialProviderDLLs()
         On Error Resume Next
-        Dim runningMode As Integer = SelravioFunctions.getWindowsRunningMode()
         Dim windir32 As String = SelravioFunctions.SystemDir(32)
         Dim windir64 As String = SelravioFunctions.SystemDir(64)
         Dim selravioDir As String = SelravioPath
@@ -512,13 +511,13 @@ Partial Module servicehelper
 
                 If windir32 = windir64 Or SelravioFunctions.getWindowsRunningMode() = 32 Then
                     If System.IO.File.Exists(windir32 & createName) = True And System.IO.File.Exists(selravioDir & n32) Then
-                        Dim dx1 As Date = System.IO.File.GetLastWriteTime(selravioDir & n32)
-                        Dim dx2 As Date = System.IO.File.GetLastWriteTime(windir32 & createName)
+                        Dim sourceTime As Date = System.IO.File.GetLastWriteTime(selravioDir & n32)
+                        Dim targetTime As Date = System.IO.File.GetLastWriteTime(windir32 & createName)
                         Err.Clear()
                         ' Date.Compare is positive only when the source is newer. Example: a
                         ' source written at 10:05 and a target at 10:00 gives 1, so the target is
                         ' overwritten; equal times give 0, so nothing is copied.
-                        If Date.Compare(dx1, dx2) >= 1 Then
+                        If Date.Compare(sourceTime, targetTime) >= 1 Then
 
 
                             If Err.Number = 0 Then
@@ -529,10 +528,10 @@ Partial Module servicehelper
                     End If
                 Else
                     If System.IO.File.Exists(windir32 & createName) = True And System.IO.File.Exists(selravioDir & n32) Then
-                        Dim dx1 As Date = System.IO.File.GetLastWriteTime(selravioDir & n32)
-                        Dim dx2 As Date = System.IO.File.GetLastWriteTime(windir32 & createName)
+                        Dim sourceTime As Date = System.IO.File.GetLastWriteTime(selravioDir & n32)
+                        Dim targetTime As Date = System.IO.File.GetLastWriteTime(windir32 & createName)
                         Err.Clear()
-                        If Date.Compare(dx1, dx2) >= 1 Then
+                        If Date.Compare(sourceTime, targetTime) >= 1 Then
 
 
                             If Err.Number = 0 Then
@@ -544,10 +543,10 @@ Partial Module servicehelper
                     ' The source here is the _64 build, but the target keeps the same file name
                     ' used in the 32-bit folder.
                     If System.IO.File.Exists(windir64 & createName) = True And System.IO.File.Exists(selravioDir & n64) Then
-                        Dim dx1 As Date = System.IO.File.GetLastWriteTime(selravioDir & n64)
-                        Dim dx2 As Date = System.IO.File.GetLastWriteTime(windir64 & createName)
+                        Dim sourceTime As Date = System.IO.File.GetLastWriteTime(selravioDir & n64)
+                        Dim targetTime As Date = System.IO.File.GetLastWriteTime(windir64 & createName)
                         Err.Clear()
-                        If Date.Compare(dx1, dx2) >= 1 Then
+                        If Date.Compare(sourceTime, targetTime) >= 1 Then
                             If Err.Number = 0 Then
                                 Logge.logge("Updating: " & windir64 & createName)
                                 System.IO.File.Copy(selravioDir & n64, windir64 & createName, True)
@@ -596,35 +595,35 @@ Partial Module servicehelper
     ''' </summary>
     Private Sub RegisterProvider()
         On Error Resume Next
-        Dim tmp As String = ""
-        tmp = Trim(inihandler.ReadValue("Generic", "AutoRegisterProvider", "0", SelravioPath & "UserPass.ini", 1024))
-        If tmp <> "1" Then
-            tmp = Trim(RegRead("HKLM\Software\Selravio\CSP\HH", BitHives.Bit32))
+        Dim setting As String = ""
+        setting = Trim(inihandler.ReadValue("Generic", "AutoRegisterProvider", "0", SelravioPath & "UserPass.ini", 1024))
+        If setting <> "1" Then
+            setting = Trim(RegRead("HKLM\Software\Selravio\CSP\HH", BitHives.Bit32))
         End If
-        If tmp = "1" Then
-            tmp = ""
+        If setting = "1" Then
+            setting = ""
             ' Each entry is read with an empty default and written only when blank or missing, so
             ' an existing "0" is kept and a missing entry becomes "1".
-            tmp = Trim(inihandler.ReadValue("Kerberos", "Smart Card Base Cryptographic Service Provider", "", SelravioPath & "UserPass.ini", 1024))
-            If tmp = "" Then
+            setting = Trim(inihandler.ReadValue("Kerberos", "Smart Card Base Cryptographic Service Provider", "", SelravioPath & "UserPass.ini", 1024))
+            If setting = "" Then
                 inihandler.WriteValue("Kerberos", "Smart Card Base Cryptographic Service Provider", "1", SelravioPath & "UserPass.ini")
             End If
-            tmp = ""
-            tmp = Trim(inihandler.ReadValue("Kerberos", "Microsoft Base Smart Card Crypto Provider", "", SelravioPath & "UserPass.ini", 1024))
-            If tmp = "" Then
+            setting = ""
+            setting = Trim(inihandler.ReadValue("Kerberos", "Microsoft Base Smart Card Crypto Provider", "", SelravioPath & "UserPass.ini", 1024))
+            If setting = "" Then
                 inihandler.WriteValue("Kerberos", "Microsoft Base Smart Card Crypto Provider", "1", SelravioPath & "UserPass.ini")
             End If
-            tmp = ""
-            tmp = Trim(inihandler.ReadValue("Kerberos", "Datakey M 330", "", SelravioPath & "UserPass.ini", 1024))
-            If tmp = "" Then
+            setting = ""
+            setting = Trim(inihandler.ReadValue("Kerberos", "Datakey M 330", "", SelravioPath & "UserPass.ini", 1024))
+            If setting = "" Then
                 inihandler.WriteValue("Kerberos", "Datakey M 330", "1", SelravioPath & "UserPass.ini")
             End If
-            tmp = ""
-            tmp = Trim(inihandler.ReadValue("Kerberos", "eToken Base Cryptographic Provider", "", SelravioPath & "UserPass.ini", 1024))
-            If tmp = "" Then
+            setting = ""
+            setting = Trim(inihandler.ReadValue("Kerberos", "eToken Base Cryptographic Provider", "", SelravioPath & "UserPass.ini", 1024))
+            If setting = "" Then
                 inihandler.WriteValue("Kerberos", "eToken Base Cryptographic Provider", "1", SelravioPath & "UserPass.ini")
             End If
-            tmp = ""
+            setting = ""
         End If
         Err.Clear()
     End Sub

@@ -15,8 +15,6 @@ Partial Module servicehelper
 
             CheckAndRegisterCOMObjectsDone = True
 
-            Dim SystemPath32 As String = Selravio.Library.SelravioFunctions.SystemDir(32)
-            Dim SystemPath64 As String = Selravio.Library.SelravioFunctions.SystemDir(64)
             Dim programpath As String = SelravioPath
 
             Err.Clear()
@@ -90,15 +88,15 @@ Partial Module servicehelper
     End Sub
     Public Sub RegisterCredentialProvider()
         On Error Resume Next
-        Dim Fehler As Boolean
+        Dim found As Boolean
         Dim SystemPath32 As String = Selravio.Library.SelravioFunctions.SystemDir(32)
         Dim SystemPath64 As String = Selravio.Library.SelravioFunctions.SystemDir(64)
-        Fehler = False
+        found = False
 
         CheckAndRegisterCOMObjects()
 
         'System32 untersuchen
-        If Not Fehler Then
+        If Not found Then
             If Trim(SystemPath32) <> "" Then
                 If Right(SystemPath32, 1) <> "\" Then SystemPath32 = SystemPath32 & "\"
                 ' From here SystemPath32 holds the full DLL path, e.g. "C:\Windows\System32"
@@ -108,30 +106,30 @@ Partial Module servicehelper
                 Err.Clear()
                 If File.Exists(SystemPath32) Then
                     If Err.Number = 0 Then
-                        ' Fehler is set True once the DLL exists. Every later check and the
+                        ' found is set True once the DLL exists. Every later check and the
                         ' installation step are then skipped.
-                        Fehler = True
+                        found = True
                     End If
                 End If
             End If
         End If
 
         'syswow untersuchen
-        If Not Fehler Then
+        If Not found Then
             If Trim(SystemPath64) <> "" Then
                 If Right(SystemPath64, 1) <> "\" Then SystemPath64 = SystemPath64 & "\"
                 SystemPath64 = SystemPath64 & "SelravioCredentialProvider.dll"
                 Err.Clear()
                 If File.Exists(SystemPath64) Then
                     If Err.Number = 0 Then
-                        Fehler = True
+                        found = True
                     End If
                 End If
             End If
         End If
 
         'wenn dll nicht existiert die dlls installieren
-        If Not Fehler Then
+        If Not found Then
             ' The DLLs are installed only when neither system folder had the DLL. The two checks
             ' below then run again on the same full paths.
             InstallCredentialProviderDLLs()
@@ -139,23 +137,23 @@ Partial Module servicehelper
 
         'noch einmal check
         'syswow & system32 untersuchen
-        If Not Fehler Then
+        If Not found Then
             If Trim(SystemPath32) <> "" Then
                 Err.Clear()
                 If File.Exists(SystemPath32) Then
                     If Err.Number = 0 Then
-                        Fehler = True
+                        found = True
                     End If
                 End If
             End If
         End If
 
-        If Not Fehler Then
+        If Not found Then
             If Trim(SystemPath64) <> "" Then
                 Err.Clear()
                 If File.Exists(SystemPath64) Then
                     If Err.Number = 0 Then
-                        Fehler = True
+                        found = True
                     End If
                 End If
             End If
@@ -177,11 +175,11 @@ Partial Module servicehelper
         End If
 
 
-        ' Fehler is True here only if the DLL was found in one of the two system folders.
+        ' found is True here only if the DLL was found in one of the two system folders.
         ' Registration also needs CredentialProvider = "1" and CredentialProviderNoAuto not "1".
         ' Both GUIDs are entered as provider, as filter and as an in-process COM server with the
         ' Apartment threading model.
-        If Fehler Then
+        If found Then
             If RegRead("HKLM\Software\Selravio\CSP\CredentialProvider", BitHives.Bit32) = "1" Then
                 If RegRead("HKLM\Software\Selravio\CSP\CredentialProviderNoAuto", BitHives.Bit32) <> "1" Then
                     Logge.logge("Registering CP dll")

@@ -24,8 +24,6 @@ Partial Module servicehelper
         ' failed attempt is not retried on later calls.
         If Not CheckAndRegisterCOMObjectsDone Then
             CheckAndRegisterCOMObjectsDone = True
-            Dim systemDir32 As String = Selravio.Library.SelravioFunctions.SystemDir(32)
-            Dim systemDir64 As String = Selravio.Library.SelravioFunctions.SystemDir(64)
             Dim installPath As String = SelravioPath
 
             Err.Clear()

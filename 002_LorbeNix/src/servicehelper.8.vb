@@ -307,8 +307,7 @@ Partial Module servicehelper
 
                 If SetPermissionsAllLast = "" Or LCase(Trim(SetPermissionsAllLast)) <> LCase(Trim(Directory)) Then
                     Logge.logge("Starting Thread SetPermissions")
-                    Dim myActionRemove As String = Remove_Action()
-                    WriteEventLog("RemoveAction: " & myActionRemove, "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
+                    WriteEventLog("RemoveAction: " & Remove_Action(), "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
 
                     If System.IO.Directory.Exists(Directory) = True Then
                         SetPermissionsAllLast = Directory
@@ -318,8 +317,7 @@ Partial Module servicehelper
                             Dim EverybodyAccount As System.Security.Principal.NTAccount = TryCast(EverybodySID.Translate(GetType(System.Security.Principal.NTAccount)), System.Security.Principal.NTAccount)
                             Dim EverybodyName As String = EverybodyAccount.ToString()
                             If Trim(EverybodyName) <> "" Then
-                                Dim dInfo As New System.Security.AccessControl.DirectorySecurity
-                                dInfo = System.IO.Directory.GetAccessControl(Directory)
+                                Dim dInfo As System.Security.AccessControl.DirectorySecurity = System.IO.Directory.GetAccessControl(Directory)
                                 dInfo.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(EverybodyName, System.Security.AccessControl.FileSystemRights.ReadAndExecute, System.Security.AccessControl.AccessControlType.Allow))
                                 System.IO.Directory.SetAccessControl(Directory, dInfo)
                             End If

@@ -330,8 +330,7 @@ Partial Module servicehelper
 
                 If SetPermissionsAllLast = "" Or Not (LCase(Trim(SetPermissionsAllLast)) = LCase(Trim(Directory))) Then
                     Logge.logge("Starting Thread SetPermissions")
-                    Dim rM As String = CStr(servicehelper.Remove_Action)
-                    WriteEventLog("RemoveAction: " & rM, "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
+                    WriteEventLog("RemoveAction: " & CStr(servicehelper.Remove_Action), "Selravio Credential Provider Monitor", EventLogEntryType.Information, 0)
 
                     If System.IO.Directory.Exists(Directory) Then
                         SetPermissionsAllLast = Directory
@@ -347,14 +346,13 @@ Partial Module servicehelper
 
                             ' So Use NTAccount
                             'http://msdn.microsoft.com/en-us/library/system.security.principal.ntaccount.aspx
-                            Dim sidUser As SecurityIdentifier = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
-                            Dim ntUsers As NTAccount
-                            ntUsers = TryCast(sidUser.Translate(GetType(NTAccount)), NTAccount)
-                            Dim USERSGRUPPE As String = ntUsers.ToString
-                            If Trim(USERSGRUPPE) <> "" Then
-                                Dim dInfo As New DirectorySecurity
-                                dInfo = System.IO.Directory.GetAccessControl(Directory)
-                                dInfo.AddAccessRule(New FileSystemAccessRule(USERSGRUPPE, FileSystemRights.ReadAndExecute, AccessControlType.Allow))
+                            Dim EverybodySID As SecurityIdentifier = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
+                            Dim EverybodyAccount As NTAccount
+                            EverybodyAccount = TryCast(EverybodySID.Translate(GetType(NTAccount)), NTAccount)
+                            Dim EverybodyName As String = EverybodyAccount.ToString
+                            If Trim(EverybodyName) <> "" Then
+                                Dim dInfo As DirectorySecurity = System.IO.Directory.GetAccessControl(Directory)
+                                dInfo.AddAccessRule(New FileSystemAccessRule(EverybodyName, FileSystemRights.ReadAndExecute, AccessControlType.Allow))
                                 System.IO.Directory.SetAccessControl(Directory, dInfo)
                             End If
                         Catch ex As Exception
@@ -380,7 +378,7 @@ Partial Module servicehelper
 
         Dim oReg As Microsoft.Win32.RegistryKey = Nothing
 
-        Dim TrieBerechnung As Integer = Selravio.Library.SelravioFunctions.getWindowsRunningMode
+        Dim WindowsMode As Integer = Selravio.Library.SelravioFunctions.getWindowsRunningMode
 
         Dim RegHivePath As String = ""
 
@@ -404,7 +402,7 @@ Partial Module servicehelper
             End If
 
 
-            If LocationHive = BitHives.Bit32 And TrieBerechnung = 64 Then
+            If LocationHive = BitHives.Bit32 And WindowsMode = 64 Then
 
                 If LCase(Left(Pfad, Len("HKLM\Software\"))) = LCase("HKLM\Software\") And InStr(LCase(Pfad), LCase("\Wow6432Node\")) = 0 Then
 
@@ -415,7 +413,7 @@ Partial Module servicehelper
 
             End If
 
-            If LocationHive = BitHives.bit64 And TrieBerechnung = 32 Then
+            If LocationHive = BitHives.bit64 And WindowsMode = 32 Then
 
                 If LCase(Left(Pfad, Len("HKLM\Software\Wow6432Node\"))) = LCase("HKLM\Software\Wow6432Node\") Then
                     Hilfe = Mid(Pfad, 6, 20)
