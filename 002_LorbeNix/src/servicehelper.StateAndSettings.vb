@@ -2,7 +2,8 @@ Imports Selravio.Library
 
 ''' <summary>
 ''' Members of servicehelper that the parts in the build use and that only the left-out versions
-''' (servicehelper.vb, servicehelper.6.vb) or nothing held.
+''' (servicehelper.RegReadAndPermissions.OtherVersion.vb, servicehelper.UcnAndSessions.OtherVersion.vb)
+''' or nothing held.
 ''' </summary>
 Partial Module servicehelper
 
