@@ -114,10 +114,10 @@ Module FileIO
             Dim Content2 As Byte() = File(file2)
             ' The upper bound is the total length minus one, e.g. 10 and 5 bytes give bound 14 and
             ' 15 bytes; two empty files give an empty array.
-            Dim MemStream(Content1.Length + Content2.Length - 1) As Byte
-            Content1.CopyTo(MemStream, 0)
-            Content2.CopyTo(MemStream, Content1.Length)
-            File(OutputFile, True) = MemStream
+            Dim MergedBytes(Content1.Length + Content2.Length - 1) As Byte
+            Content1.CopyTo(MergedBytes, 0)
+            Content2.CopyTo(MergedBytes, Content1.Length)
+            File(OutputFile, True) = MergedBytes
             ' Success is judged only by the output file existing afterwards.
             Merge2Files2Disk = System.IO.File.Exists(OutputFile)
         Catch ex As Exception

@@ -124,14 +124,14 @@ Module FileIO
             ' A missing input gives Nothing, so the Length below throws, the exception is caught,
             ' and the function returns False.
             Dim Filecontent() As Byte = File(File1, False)
-            Dim Aloahaconent() As Byte = File(file2, False)
+            Dim Filecontent2() As Byte = File(file2, False)
 
             ' The upper bound is the total length minus one: 3 and 4 bytes give MergedBytes(6),
             ' which is 7 elements.
-            Dim MergedBytes(Filecontent.Length + Aloahaconent.Length - 1) As Byte
+            Dim MergedBytes(Filecontent.Length + Filecontent2.Length - 1) As Byte
 
             Filecontent.CopyTo(MergedBytes, 0)
-            Aloahaconent.CopyTo(MergedBytes, Filecontent.Length)
+            Filecontent2.CopyTo(MergedBytes, Filecontent.Length)
 
 
             ' Overwrite True replaces any existing output, and success only reflects whether the

@@ -149,7 +149,7 @@ Module SelravioCOMWrapper
                                        ByVal IsPKI As Boolean, ByVal ReaderNo As Long, Optional ByVal ReaderName As String = "", _
                                        Optional ByRef UniqueContainerName As String = "") As Boolean
         On Error Resume Next
-        Dim cert1 As Boolean = False
+        Dim PINOK As Boolean = False
         ValidateCard = False
 
         Err.Clear()
@@ -165,27 +165,27 @@ Module SelravioCOMWrapper
         If IsPKI = True Then
             If UserCert.serialnumber <> "" Then
                 If Err.Number = 0 Then
-                    cert1 = False
+                    PINOK = False
                 Else
                     If Trim(UniqueContainerName) <> "" Then
-                        cert1 = False
+                        PINOK = False
                     Else
-                        cert1 = True
+                        PINOK = True
                         IsPKI = False
                     End If
                 End If
             Else
                 IsPKI = False
-                cert1 = True
+                PINOK = True
             End If
         Else
             UserCert = Nothing
             UniqueContainerName = ""
-            cert1 = True
+            PINOK = True
         End If
         Err.Clear()
 
-        If IsPKI = True And cert1 = False Then
+        If IsPKI = True And PINOK = False Then
             Err.Clear()
             If UserCert.serialnumber <> "" Then
                 If Err.Number = 0 Then
